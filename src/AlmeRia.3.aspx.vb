@@ -5,7 +5,6 @@ Imports System.Data
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Security.Cryptography
-Imports System.Web.UI.WebControls
 Imports System.Xml
 Imports MySqlConnector
 Imports SkypeOptimizer.Helpers

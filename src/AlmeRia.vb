@@ -83,33 +83,13 @@ Partial Public Class AlmeRia
         End If
         If strTollFreeRuleBase <> "" Then strAPIRegex = strAPIRegex & """tollfree"": {""pattern"": ""^\+" & strCountryCode & strTollFreeRuleBase & "$""},"
         If strPremiumRuleBase <> "" Then strAPIRegex = strAPIRegex & """premium"": {""pattern"": ""^\+" & strCountryCode & strPremiumRuleBase & "$""},"
-        If bNANPA = TriState.True Then
-            Dim strNANPATable As String = strNANPADialing
-            Select Case strNANPATable
-                Case "National"
-                    strNationalRuleBase = NANPABuilder.GetNANPACountryAC(strCountryID, strGWType, iExtAccessNum, strCallerID, strNamePrefix, dbo)
-                    strInternationalRoute = "((1(?!(900|976))[2-9]\d\d[2-9]\d{6})|([2-9]\d{5,14}))"
-                Case "USCan"
-                    If strCountryID = "US" Then
-                        strNationalRuleBase = "(?!(24[26]|26[48]|284|345|441|473|649|664|721|[67]58|767|784|8[024]9|86[89]|876|900|976))[2-9]\d\d[2-9]\d{6}"
-                    ElseIf strCountryID = "CA" Then
-                        strNationalRuleBase = "(?!(24[26]|26[48]|284|34[05]|441|473|649|664|721|[67]58|767|78[47]|8[024]9|86[89]|876|900|939|976))[2-9]\d\d[2-9]\d{6}"
-                    End If
-                    strInternationalRoute = "((1(?!(900|976))[2-9]\d\d[2-9]\d{6})|([2-9]\d{5,14}))"
-                Case "All"
-                    strNationalRuleBase = "(?!(900|976))[2-9]\d\d[2-9]\d{6}"
-                    strInternationalRoute = "[2-9]\d{5,14}"
-                Case "Block"
-                    strNationalRuleBase = "(?!(24[26]|26[48]|284|345|441|473|649|664|721|[67]58|767|784|8[024]9|86[89]|876|900|976))[2-9]\d\d[2-9]\d{6}"
-                    strInternationalRoute = "[2-9]\d{5,14}"
-            End Select
-        End If
+        If bNANPA = TriState.True Then SetNANPADialing()
         strAPIRegex = strAPIRegex & """national"": {""pattern"": ""^\+" & strCountryCode & strNatCode & strNationalRuleBase & "$""},"
         strAPIRegex = strAPIRegex & """international"": {""pattern"": ""^\+" & strInternationalRoute & """},"
 
         ' Service and 310numbers are the last route entries. Service has no trailing comma and
         ' 310numbers starts with one, so this order must be kept.
-        If strServiceNormRule <> "" Then strAPIRegex = strAPIRegex & """service"": {""pattern"": ""^\+?" & strServiceNormRule & "$"""
+        If strServiceNormRule <> "" Then strAPIRegex = strAPIRegex & """service"": {""pattern"": ""^\+?" & strServiceNormRule & "$""}"
         If InStr(cCanadaProv, strStateProv) <> 0 And bNANPA = TriState.True Then strAPIRegex = strAPIRegex & ",""310numbers"": {""pattern"": ""^\+310\d{4}$""}"
         strAPIRegex = strAPIRegex & "},""outboundtranslation"": {"
 
@@ -156,7 +136,7 @@ Partial Public Class AlmeRia
         ' captures the digits.
         strAPIRegex = strAPIRegex & """international"": {""pattern"": ""^\+" & strInternationalNormRuleBase & strOutboundTransRuleSuffix & """,""translation"": """ & strPreIntCarrierCode & strInternationalCode & strPostIntCarrierCode & "$1$2"""
         If InStr(cCanadaProv, strStateProv) <> 0 And bNANPA = TriState.True Then strAPIRegex = strAPIRegex & ",""310numbers"": {""pattern"": ""^\+(310\d{4})$"",""translation"": ""$1""}"
-        strAPIRegex = strAPIRegex & "}}}"
+        strAPIRegex = strAPIRegex & "}}}}"
 
         If strUserID = "abc1234567890xyz" Then strAPIRegex = Regex.Replace(strAPIRegex, "\d", "9")
         ' Backslashes are doubled once, after every pattern is appended, so each regex escape such
@@ -165,5 +145,31 @@ Partial Public Class AlmeRia
         strAPIRegex = strAPIRegex.Replace("\", "\\")
         Return strAPIRegex
     End Function
+
+    ''' <summary>
+    ''' Sets the national rule base and the international route of a North American country for the
+    ''' NANPADialing choice: its own NPAs, the US and Canada, all of North America, or blocked.
+    ''' </summary>
+    Private Sub SetNANPADialing()
+        Dim strNANPATable As String = strNANPADialing
+        Select Case strNANPATable
+            Case "National"
+                strNationalRuleBase = NANPABuilder.GetNANPACountryAC(strCountryID, strGWType, iExtAccessNum, strCallerID, strNamePrefix, dbo)
+                strInternationalRoute = "((1(?!(900|976))[2-9]\d\d[2-9]\d{6})|([2-9]\d{5,14}))"
+            Case "USCan"
+                If strCountryID = "US" Then
+                    strNationalRuleBase = "(?!(24[26]|26[48]|284|345|441|473|649|664|721|[67]58|767|784|8[024]9|86[89]|876|900|976))[2-9]\d\d[2-9]\d{6}"
+                ElseIf strCountryID = "CA" Then
+                    strNationalRuleBase = "(?!(24[26]|26[48]|284|34[05]|441|473|649|664|721|[67]58|767|78[47]|8[024]9|86[89]|876|900|939|976))[2-9]\d\d[2-9]\d{6}"
+                End If
+                strInternationalRoute = "((1(?!(900|976))[2-9]\d\d[2-9]\d{6})|([2-9]\d{5,14}))"
+            Case "All"
+                strNationalRuleBase = "(?!(900|976))[2-9]\d\d[2-9]\d{6}"
+                strInternationalRoute = "[2-9]\d{5,14}"
+            Case "Block"
+                strNationalRuleBase = "(?!(24[26]|26[48]|284|345|441|473|649|664|721|[67]58|767|784|8[024]9|86[89]|876|900|976))[2-9]\d\d[2-9]\d{6}"
+                strInternationalRoute = "[2-9]\d{5,14}"
+        End Select
+    End Sub
 
 End Class

@@ -50,7 +50,7 @@ Partial Class AlmeRia
                 strNameDate = Replace(strNameDate, "'", "")
                 'Create partial filename prefix for the rules
                 Dim strNamePartial As String
-                If strCustomRule <> Replace(strCity, "/", "-") And strCustomRule <> "UNKNOWN" Then
+                If strCustomRule <> Replace(strCity, "/", "-") And strCustomRule <> "UNKNOWN" And strCustomRule <> "" Then
                     'There may be more than one group of normalization rules for a specific area code, so we will use a name provided by the user
                     strNamePartial = strCountryID & "-" & strCustomRule
                 Else

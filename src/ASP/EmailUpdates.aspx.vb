@@ -310,11 +310,11 @@ Public Class emailupdates_aspx
 
             For x = 0 To UBound(arrLocalCache, 2)
                 If InStr(arrLocalCache(2, x), ",") Then
-                    strLocalFileCache = strLocalFileCache & FormatOutput(x, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), "[" & arrLocalCache(2, x) & "]", iExtAccessNum, strCallerID, strNamePrefix, "Local")
-                    strTempRawFileCache = strTempRawFileCache & FormatOutput(x, "Raw", arrLocalCache(0, x), arrLocalCache(1, x), "[" & arrLocalCache(2, x) & "]", iExtAccessNum, strCallerID, strNamePrefix, "Local")
+                    strLocalFileCache = strLocalFileCache & FormatOutput(x, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), "[" & arrLocalCache(2, x) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                    strTempRawFileCache = strTempRawFileCache & FormatOutput(x, "Raw", arrLocalCache(0, x), arrLocalCache(1, x), "[" & arrLocalCache(2, x) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
                 Else
-                    strLocalFileCache = strLocalFileCache & FormatOutput(x, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), arrLocalCache(2, x), iExtAccessNum, strCallerID, strNamePrefix, "Local")
-                    strTempRawFileCache = strTempRawFileCache & FormatOutput(x, "Raw", arrLocalCache(0, x), arrLocalCache(1, x), arrLocalCache(2, x), iExtAccessNum, strCallerID, strNamePrefix, "Local")
+                    strLocalFileCache = strLocalFileCache & FormatOutput(x, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), arrLocalCache(2, x), iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                    strTempRawFileCache = strTempRawFileCache & FormatOutput(x, "Raw", arrLocalCache(0, x), arrLocalCache(1, x), arrLocalCache(2, x), iExtAccessNum, strCallerID, "Local", strNamePrefix)
 
                 End If
             Next
@@ -325,9 +325,9 @@ Public Class emailupdates_aspx
             If b7Digit = True Then
                 For x = 0 To UBound(arrNormCache, 2)
                     If InStr(arrNormCache(2, x), ",") Then
-                        strNormLocalFileCache = strNormLocalFileCache & FormatOutput(x, strGWType, arrNormCache(0, x), arrNormCache(1, x), "[" & arrNormCache(2, x) & "]", iExtAccessNum, strCallerID, strNamePrefix, "Local")
+                        strNormLocalFileCache = strNormLocalFileCache & FormatOutput(x, strGWType, arrNormCache(0, x), arrNormCache(1, x), "[" & arrNormCache(2, x) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
                     Else
-                        strNormLocalFileCache = strNormLocalFileCache & FormatOutput(x, strGWType, arrNormCache(0, x), arrNormCache(1, x), arrNormCache(2, x), iExtAccessNum, strCallerID, strNamePrefix, "Local")
+                        strNormLocalFileCache = strNormLocalFileCache & FormatOutput(x, strGWType, arrNormCache(0, x), arrNormCache(1, x), arrNormCache(2, x), iExtAccessNum, strCallerID, "Local", strNamePrefix)
                     End If
                 Next
                 strNormLocalFileCache = "(" & Left(strNormLocalFileCache, InStrRev(strNormLocalFileCache, "|") - 1) & ")"
@@ -354,10 +354,10 @@ Public Class emailupdates_aspx
             Else
                 For x = 0 To UBound(arrLocalCache, 2)	'Normal write for Cisco Analog.
                     If InStr(arrLocalCache(2, x), ",") Then
-                        strFileCache = strFileCache & FormatOutput(iTotalCount, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), "[" & arrLocalCache(2, x) & "]", iExtAccessNum, strCallerID, strNamePrefix, "Local")
+                        strFileCache = strFileCache & FormatOutput(iTotalCount, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), "[" & arrLocalCache(2, x) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
                         iTotalCount = iTotalCount + 1
                     Else
-                        strFileCache = strFileCache & FormatOutput(iTotalCount, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), arrLocalCache(2, x), iExtAccessNum, strCallerID, strNamePrefix, "Local")
+                        strFileCache = strFileCache & FormatOutput(iTotalCount, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), arrLocalCache(2, x), iExtAccessNum, strCallerID, "Local", strNamePrefix)
                         iTotalCount = iTotalCount + 1
                     End If
                 Next
@@ -403,229 +403,6 @@ Public Class emailupdates_aspx
         End If
 
         Return New Object() {strFileCache, strRawFileCache}
-    End Function
-
-    Sub Build10LevelRange(ByRef strRange1 As String, ByRef strRange2 As String, ByRef strMultiRange3 As String, ByRef str2DigitRange As String, ByRef arrCache As Object, ByRef iCount As Integer, ByRef objAllNXX As StringDictionary, ByRef strNPA As String, ByVal iPrefix1 As Integer, ByVal iPrefix2 As Integer, ByVal strGWType As String, ByVal b7Digit As Boolean)
-        Dim iLen As Integer
-
-        iLen = Len(strRange1)
-        If iLen = 0 Then
-            Exit Sub ' There are no valid numbers in the 3rd digit range.  We can eliminate this RC.
-        ElseIf iLen = 19 Then
-            strRange2 = AddToRange(strRange2, iPrefix2)	'This whole prefix will be local, so add 2nd digit to range
-        ElseIf iLen = 1 Then	'There is only one valid number in the third digit
-            If RangeCheck(strNPA, iPrefix1 & iPrefix2, strRange1, objAllNXX, b7Digit) = True Then	'This is local, and can be grouped into the 2nd digit range
-                strRange2 = AddToRange(strRange2, iPrefix2)
-            Else	'This is local, but the last digit cannot be added to the prior digit
-                strMultiRange3 = AddToRange(strMultiRange3, iPrefix1 & iPrefix2 & strRange1)
-            End If
-        ElseIf RangeCheck(strNPA, iPrefix1 & iPrefix2, strRange1, objAllNXX, b7Digit) = True Then	'This is local, and can be grouped into the 2nd digit range
-            strRange2 = AddToRange(strRange2, iPrefix2)
-        ElseIf Len(strRange1) < 1 Then
-            strRange1 = iPrefix2 & strRange1
-            strRange1 = Replace(strRange1, ",", "," & iPrefix2)
-            str2DigitRange = AddToRange(str2DigitRange, strRange1)
-        Else
-            AddToArray(arrCache, iCount, strNPA, iPrefix1 & iPrefix2, strRange1, strGWType)
-        End If
-    End Sub
-
-    Sub Build100LevelRange(ByRef strRange2 As String, ByRef strRange3 As String, ByRef strMultiRange2 As String, ByRef str2DigitRange As String, ByRef arrCache As Object, ByRef iCount As Integer, ByRef objAllNXX As StringDictionary, ByVal strNPA As String, ByVal iPrefix1 As String, ByVal iPrefix2 As String, ByVal strGWType As String, ByVal b7Digit As Boolean)
-        Dim iLen As Integer
-
-        iLen = Len(strRange2)
-        If iLen = 0 Then
-        ElseIf iLen = 19 Then	'Whole range can be summarized into 1 entry
-            strRange3 = AddToRange(strRange3, iPrefix1)
-        ElseIf iLen = 1 Then
-            If RangeCheck(strNPA, iPrefix1, strRange2, objAllNXX, b7Digit) = True Then
-                strRange3 = AddToRange(strRange3, iPrefix1)
-            Else
-                strMultiRange2 = AddToRange(strMultiRange2, iPrefix1 & strRange2)
-            End If
-        ElseIf RangeCheck(strNPA, iPrefix1, strRange2, objAllNXX, b7Digit) = True Then	'We will query to see if there is only one non-local exchange and remove the multi-level rule if so.
-            strRange3 = AddToRange(strRange3, iPrefix1)
-        Else
-            AddToArray(arrCache, iCount, strNPA, iPrefix1, strRange2, strGWType)
-        End If
-
-        If Len(str2DigitRange) > 9 Then
-            AddToArray(arrCache, iCount, strNPA, iPrefix1, str2DigitRange, strGWType)
-        ElseIf Len(str2DigitRange) > 0 Then
-            iPrefix2 = Left(str2DigitRange, 1)
-            str2DigitRange = Mid(str2DigitRange, 2)
-            str2DigitRange = Replace(str2DigitRange, "," & iPrefix2, ",")
-            AddToArray(arrCache, iCount, strNPA, iPrefix1 & iPrefix2, str2DigitRange, strGWType)
-        End If
-    End Sub
-
-    Sub BuildFinalRange(ByRef strRange3 As String, ByRef strMultiRange2 As String, ByRef strMultiRange3 As String, ByRef iCount As Integer, ByRef arrCache As Object, ByVal strNPA As String, ByVal strGWType As String)
-        If Len(strRange3) > 0 Then AddToArray(arrCache, iCount, strNPA, "", strRange3, strGWType)
-        If Len(strMultiRange3) > 0 Then AddToArray(arrCache, iCount, strNPA, "", strMultiRange3, strGWType)
-        If Len(strMultiRange2) > 0 Then AddToArray(arrCache, iCount, strNPA, "", strMultiRange2, strGWType)
-    End Sub
-
-    Function AddToRange(ByVal strRange As String, ByVal iDigit As String)
-        If Len(strRange) = 0 Then
-            Return iDigit
-        Else
-            Return strRange & "," & iDigit
-        End If
-    End Function
-
-    Sub AddToArray(ByRef arrCache As Object, ByRef iCount As Integer, ByVal strNPA As String, ByVal iPrefix As String, ByRef strRange As String, ByVal strGWType As String)
-        Select Case strGWType
-            Case "AudioCodes"
-                If Len(strRange) > 90 Then	'Split into multiple entries
-                    Dim iQtdEntries As Decimal
-                    iQtdEntries = Math.Round(Len(strRange) / 90 + 0.5)
-                    Dim iEntryLen As Object
-                    iEntryLen = Len(strRange) / iQtdEntries
-                    Dim y As Object
-                    For y = 1 To iQtdEntries
-                        Dim iChunk
-                        If Len(strRange) < iEntryLen Then
-                            iChunk = strRange
-                        Else
-                            Dim iPos As Object = InStr(iEntryLen, strRange, ",")
-                            iChunk = Left(strRange, iPos - 1)
-                            strRange = Mid(strRange, iPos + 1)
-                        End If
-                        ReDim Preserve arrCache(2, iCount)
-                        arrCache(0, iCount) = strNPA
-                        arrCache(1, iCount) = iPrefix
-                        arrCache(2, iCount) = iChunk
-                        iCount += 1
-                    Next
-                Else
-                    ReDim Preserve arrCache(2, iCount)
-                    arrCache(0, iCount) = strNPA
-                    arrCache(1, iCount) = iPrefix
-                    arrCache(2, iCount) = strRange
-                    iCount += 1
-                End If
-            Case Else
-                ReDim Preserve arrCache(2, iCount)
-                arrCache(0, iCount) = strNPA
-                arrCache(1, iCount) = iPrefix
-                arrCache(2, iCount) = strRange
-                iCount += 1
-        End Select
-    End Sub
-
-    Function RangeCheck(ByVal strNPA As String, ByVal iPrefix As String, ByVal strOrigRange As String, ByVal objAllNXX As StringDictionary, ByRef b7Digit As Boolean) As Boolean
-        If b7Digit = True Then Return False
-        Dim tmpRange As String, iContains As Integer
-        tmpRange = strOrigRange
-        For iContains = 0 To 9
-            If InStr(tmpRange, iContains) = 0 Then
-                If Len(strNPA & iPrefix) = 5 Then
-                    If objAllNXX.ContainsKey(iPrefix & iContains) = False Then tmpRange = AddToRange(tmpRange, iContains)
-                Else
-                    Dim y As Integer
-                    Dim bFoundIt As Boolean
-                    bFoundIt = False
-                    For y = 0 To 9
-                        If objAllNXX.ContainsKey(iPrefix & iContains & y) = True Then
-                            bFoundIt = True
-                            Exit For
-                        End If
-                    Next
-                    If bFoundIt = False Then tmpRange = AddToRange(tmpRange, iContains)
-
-                End If
-            End If
-        Next
-
-        If Len(tmpRange) = 19 Then
-            Return True
-        Else
-            Return False
-        End If
-    End Function
-
-    Function FormatOutput(ByVal iRuleNum, ByVal strGWType, ByVal strNPA, ByVal iPrefix, ByVal strRange, ByVal iExtAccessNum, ByVal strCallerID, ByVal strNamePrefix, ByVal strRuleType)
-        Dim strLeftBracket, y, z, iPos As Object
-
-        If strGWType <> "Raw" Then
-            'Start conversion to IP2Tel if necessary.
-            If iPrefix <> "" Or InStr(strRange, "[") Then
-                iPos = InStr(strRange, ",")
-                For y = 1 To 10 - ((strNPA & iPrefix).Length + (iPos - 2))
-                    strLeftBracket = strLeftBracket & "x"
-                Next
-            Else
-                If strRange <> "" Then
-                    For y = 1 To 10 - (strNPA & strRange).Length
-                        strLeftBracket = strLeftBracket & "x"
-                    Next
-                Else
-                    strLeftBracket = "xxxxxxx"
-                End If
-            End If
-        End If
-
-        Dim bIsStarNumber As Object
-        If strRuleType = "LD" Then
-            bIsStarNumber = 1
-        Else
-            bIsStarNumber = 2
-        End If
-
-        Select Case strGWType
-            Case "AudioCodes"
-                FormatOutput = "NumberMapIp2Tel " & (iRuleNum + 11) & " = """ & strNamePrefix & "-" & (iRuleNum + 1) & """, ""+1" & strNPA & iPrefix & strRange & strLeftBracket & "#"", ""*"", ""*"", ""*"", ""*"", 255, 255, " & bIsStarNumber & ", 0, 255, """ & iExtAccessNum & """, """", 255, ""Any"";" & vbCrLf
-            Case "Generic"
-                FormatOutput = "+1" & strNPA & iPrefix & strRange & strLeftBracket
-            Case "Lync", "Skype4B", "S4BOnline", "MSTeams"
-                'Convert all commas to | for CS Syntax.
-                iPos = InStr(strRange, ",")
-                If iPos = 3 Then
-                    strRange = Replace(strRange, ",", "")
-                Else
-                    strRange = Replace(strRange, ",", "|")
-                    strRange = Replace(strRange, "[", "(")
-                    strRange = Replace(strRange, "]", ")")
-                End If
-                If InStr(strRange, "|") = 0 And Len(strRange) > 7 Then 'Figure out what we dont want and build an exclusion list.
-                    For y = 0 To 9
-                        If InStr(strRange, y) = 0 Then z = z & y
-                    Next
-                    strRange = "[^" & z & "]"
-                End If
-
-                If Len(iPrefix) = 0 And (InStr(strRange, "|") = 0 And InStr(strRange, "[") = 1) Then
-                    FormatOutput = iPrefix & strRange & "\d\d|"
-                Else
-                    If (Len(iPrefix) + InStr(strRange, "|")) < 2 Or (Len(iPrefix) + InStr(strRange, "|")) = 4 Then
-                        If Len(iPrefix) = 0 And InStr(strRange, "|") = 0 And Len(strRange) = 3 Then
-                            FormatOutput = iPrefix & strRange & "|"
-                        Else
-                            FormatOutput = iPrefix & strRange & "\d|"
-                        End If
-                    Else
-                        FormatOutput = iPrefix & strRange & "|"
-                    End If
-                End If
-                If Len(iPrefix) = 0 And Len(strRange) = 1 Then
-                    FormatOutput = strRange & "\d\d|"
-                End If
-                If Len(iPrefix) = 0 And InStr(strRange, "|") = 5 Then
-                    FormatOutput = Replace(FormatOutput, "(", "")
-                    FormatOutput = Replace(FormatOutput, ")", "")
-                End If
-            Case "Raw"
-                'Convert all commas to | for CS Syntax.
-                iPos = InStr(strRange, ",")
-                If iPos = 3 Then
-                    strRange = Replace(strRange, ",", "")
-                Else
-                    strRange = Replace(strRange, ",", "|")
-                    strRange = Replace(strRange, "[", "(")
-                    strRange = Replace(strRange, "]", ")")
-                End If
-                FormatOutput = "(" & iPrefix & strRange & ")|"
-        End Select
     End Function
 
     Function BuildPSLocalRoute(ByVal strGWType, ByVal strNamePrefix, ByVal iCSCombinedCount, ByVal strCity, ByVal strStateProv, ByRef strTempFileCache, ByVal iExtAccessNum, ByVal bSIPTrunk, ByVal b7Digit, ByVal strBlockCallID, ByVal strOutboundTransRuleSuffix) As String
