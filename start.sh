@@ -36,13 +36,9 @@ GRANT ALL PRIVILEGES ON \`$DB_DATABASE\`.* TO '$DB_USERNAME'@'localhost';
 GRANT ALL PRIVILEGES ON \`$DB_DATABASE\`.* TO '$DB_USERNAME'@'127.0.0.1';
 FLUSH PRIVILEGES;
 SQL
-# Schema and seed are loaded only into an empty database (drop it to reload).
-TABLES=$(mysql -N -e "SELECT COUNT(*) FROM information_schema.tables WHERE table_schema='$DB_DATABASE'")
-if [ "$TABLES" = "0" ]; then
-  for f in db/schema.sql db/seed.sql; do
-    if [ -f "$f" ]; then echo "Loading $f"; mysql "$DB_DATABASE" < "$f"; else echo "Skipping $f (not found)"; fi
-  done
-fi
+# The schema creates only missing tables and the seed replaces its own rows, so both load every time.
+mysql "$DB_DATABASE" < db/schema.sql
+mysql "$DB_DATABASE" < db/seed.sql
 
 # 3. Build and lay out the site
 dotnet build "$PROJECT" -c Release

@@ -1,0 +1,6 @@
+#!/bin/bash
+# Starts the site (./start.sh), then runs the tests against it.
+set -euo pipefail
+cd "$(dirname "$0")"
+./start.sh
+dotnet test tests/AppTests/AppTests.vbproj
