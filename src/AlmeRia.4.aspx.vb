@@ -132,6 +132,8 @@ Partial Public Class AlmeRia
             RS.Close()
         End If
         If strMode = "API" And bNANPA Then strGWType = "JSON"
+        ' 7-digit rules are normalization rules, which only the scripts and JSON hold.
+        b7Digit = b7Digit And (strGWType = "Skype4B" Or strGWType = "MSTeams" Or strGWType = "JSON")
 
         strSQL = "INSERT INTO Rulesets (UserID, Date, CountryID, RegionID, NPA, NXX, City, StateProv, GWType, CustomRule, ExtAccessNum, SIPTrunk, SevenDigitRules, BlockPrem, CallerID, NANPADialing, SimpleRules, Email, BlockCallIDCode, BlockCallIDRepl) " &
                  "VALUES (@UserID, NOW(), @CountryID, @RegionID, @NPA, @NXX, @City, @StateProv, @GWType, @CustomRule, @ExtAccessNum, @SIPTrunk, @SevenDigitRules, @BlockPrem, @CallerID, @NANPADialing, @SimpleRules, @Email, @BlockCallIDCode, @BlockCallIDRepl)"
