@@ -47,7 +47,7 @@ mkdir -p "$SITE/bin" /var/www/rulesets /var/www/signing
 rm -rf "$SITE/bin"/*
 cp "$OUT"/*.dll "$SITE/bin/"
 [ -f "$OUT/App.dll.config" ] && cp "$OUT/App.dll.config" "$SITE/bin/"
-cp "$(dirname "$PROJECT")/web.config" "$SITE/web.config"
+cp "$(dirname "$PROJECT")/web.config" "$(dirname "$PROJECT")/index.html" "$SITE/"
 # Response.WriteFile("./rulesets/...") maps against the site folder: point it at /var/www/rulesets too.
 [ -L "$SITE/rulesets" ] || ln -s /var/www/rulesets "$SITE/rulesets"
 
@@ -68,6 +68,8 @@ osslsigncode verify -CAfile /var/www/signing/codesign.crt -in "$T/s.ps1" >/dev/n
 echo "Code signing works"
 rm -rf "$T"
 
+bash "$REPO/stubs/start.sh"  # local stand-ins for the calling-guide service and the SMTP relay
+
 # 5. FastCGI Mono server (working directory /var/www so ./rulesets is /var/www/rulesets)
 if [ -f /run/almeria-fastcgi.pid ]; then
   kill "$(cat /run/almeria-fastcgi.pid)" 2>/dev/null || true
@@ -85,6 +87,11 @@ cat > /etc/nginx/conf.d/almeria.conf <<EOF
 server {
     listen 127.0.0.1:8080;
     server_name _;
+    # The entry form is the default document.
+    location = / {
+        root $SITE;
+        try_files /index.html =404;
+    }
     location /rulesets/ {
         alias /var/www/rulesets/;
     }

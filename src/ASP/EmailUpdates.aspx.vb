@@ -363,7 +363,7 @@ Public Class emailupdates_aspx
                 Next
             End If
             objLocalNXX.Clear()
-            strRawFileCache = strRawFileCache & "(+1" & strNPA & "(" & Left(strTempRawFileCache, InStrRev(strTempRawFileCache, "|") - 1) & "))|"
+            strRawFileCache = strRawFileCache & "(\+1" & strNPA & "(" & Left(strTempRawFileCache, InStrRev(strTempRawFileCache, "|") - 1) & "))|"
             iTotalLocal = iTotalLocal + iLocalCount
         Next
 

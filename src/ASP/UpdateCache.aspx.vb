@@ -43,16 +43,16 @@ Partial Class updatecache_aspx
         Connection.Open()
         Dim UserID As Object = Request.Form("UserID2")
         'Check user is administartor
-        Dim SQL As Object = "SELECT Class FROM [Users] WHERE UserID = @UserID"
-        Dim Command As Object = New SqlCommand(SQL, Connection)
+        Dim SQL As String = "SELECT Class FROM Users WHERE UserID = @UserID"
+        Dim Command As Object = New MySqlCommand(SQL, Connection)
         Command.Parameters.AddWithValue("@UserID", If(UserID, ""))
         Dim UserClass As Object = Command.ExecuteScalar
         If UserClass <> "Admin" Then
             Response.Write("Must be an administrator to run this function")
             Response.End()
         End If
-        SQL = "EXEC dbo.CacheBuilder"
-        Command = New SqlCommand(SQL, Connection)
+        SQL = "CALL CacheBuilder"
+        Command = New MySqlCommand(SQL, Connection)
         Dim n As Object = Command.ExecuteNonQuery()
         Connection.Close()
 
