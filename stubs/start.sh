@@ -12,14 +12,7 @@ PIDFILE=/run/almeria-stand-ins.pid
 PFX_PASSWORD=almeria-stand-ins
 NAMES="www.localcallingguide.com tls12.smtp.sendgrid.net smtp.sendgrid.net"
 
-# Packages (the main start.sh installs most of them already)
-PKGS="mono-complete openssl ca-certificates ca-certificates-mono curl"
-MISSING=""
-for p in $PKGS; do dpkg -s "$p" >/dev/null 2>&1 || MISSING="$MISSING $p"; done
-if [ -n "$MISSING" ]; then
-  apt-get update
-  DEBIAN_FRONTEND=noninteractive apt-get install -y $MISSING
-fi
+# Packages (mono-complete, openssl, ca-certificates-mono, curl) come from the main start.sh.
 
 # Local CA and server certificate (made once)
 mkdir -p "$STATE" "$SPOOL"
