@@ -11,7 +11,9 @@ REPLACE INTO DialRules (CountryID, CountryName, CountryCode, NationalCode, NatCo
 ('GB', 'United Kingdom', '44', '0', 0, 1, '[2-9]\\d{5,7}', '[1-9]\\d{8,9}',
   '(7[1-57-9]\\d{8})', '0', '$1', '80[08]\\d{6,7}', '0', '9[018]\\d{8}', '0', '(1\\d\\d|999|112)', '00'),
 ('DE', 'Germany', '49', '0', 0, 1, 'DialRules_DE', '[2-9]\\d{5,10}',
-  '(1[5-7]\\d{8,9})', '0', '$1', '800\\d{7}', '0', '900\\d{7}', '0', '(11[02]|11[68]\\d{2,3})', '00');
+  '(1[5-7]\\d{8,9})', '0', '$1', '800\\d{7}', '0', '900\\d{7}', '0', '(11[02]|11[68]\\d{2,3})', '00'),
+('IT', 'Italy', '39', '', 0, 0, '', '0\\d{5,10}',
+  '(3\\d{8,9})', '', '$1', '80[03]\\d{6}', '', '89[2-9]\\d{3,6}', '', '(11[2-8])', '00');
 
 REPLACE INTO AreaCodes (ID, CountryID, AreaCode, Region) VALUES
 (1, 'GB', 20, 'London'),
@@ -36,7 +38,8 @@ REPLACE INTO AreaCodes (ID, CountryID, AreaCode, Region) VALUES
 (20, 'CA', 604, 'BC'),
 (21, 'CA', 613, 'ON'),
 (22, 'JM', 658, 'JM'),
-(23, 'JM', 876, 'JM');
+(23, 'JM', 876, 'JM'),
+(24, 'IT', 6, 'Roma');
 
 REPLACE INTO DialRules_DE (AreaCode, LocalRuleBase) VALUES
 (30, '[1-9]\\d{4,7}'),

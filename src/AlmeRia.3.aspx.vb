@@ -87,6 +87,7 @@ Partial Public Class AlmeRia
                         Catch ex As Exception
                             Response.Write(Server.HtmlEncode("XML Load Failed while accessing https://www.localcallingguide.com/xmllocalprefix.php?npa=" & strInputNPA & "&nxx=" & strInputNXX))
                             Response.Write("<br><br>Error accessing raw telephony data source.  Please try again later.")
+                            objResult.Close()
                             Exit Sub
                         End Try
                     Else
@@ -107,6 +108,7 @@ Partial Public Class AlmeRia
                     Catch ex As Exception
                         Response.Write(Server.HtmlEncode("XML Load Failed while accessing https://www.localcallingguide.com/xmllocalprefix.php?npa=" & strInputNPA & "&nxx=" & strInputNXX))
                         Response.Write("<br><br>Error accessing raw telephony data source.  Please try again later.")
+                        objResult.Close()
                         Exit Sub
                     End Try
                 End If
@@ -119,6 +121,7 @@ Partial Public Class AlmeRia
             If IsNothing(xmlNANPA) = True Then
                 Response.Write(Server.HtmlEncode("XML Load Failed while accessing https://www.localcallingguide.com/xmllocalprefix.php?npa=" & strInputNPA & "&nxx=" & strInputNXX))
                 Response.Write("<br><br>Error accessing raw telephony data source.  Please try again later.")
+                objResult.Close()
                 Exit Sub
             End If
 
@@ -179,16 +182,16 @@ Partial Public Class AlmeRia
             Catch
                 Try
                     xmlNANPA = FunctionHelper.GetXMLDataFromURL("https://www.localcallingguide.com/xmllocalprefix.php?npa=" & strInputNPA & "&nxx=" & strInputNXX)
+
+                    strCity = xmlNANPA.DocumentElement.SelectSingleNode("lca-data/prefix[npa='" & strInputNPA & "'][nxx='" & strInputNXX & "']/rc").InnerText
+                    strStateProv = xmlNANPA.DocumentElement.SelectSingleNode("lca-data/prefix[npa='" & strInputNPA & "'][nxx='" & strInputNXX & "']/region").InnerText
+                    strOCN = xmlNANPA.DocumentElement.SelectSingleNode("lca-data/prefix[npa='" & strInputNPA & "'][nxx='" & strInputNXX & "']/ocn").InnerText
+                    strLECName = xmlNANPA.DocumentElement.SelectSingleNode("lca-data/prefix[npa='" & strInputNPA & "'][nxx='" & strInputNXX & "']/company-name").InnerText
                 Catch
                     Response.Write(Server.HtmlEncode("XML Load Failed while accessing https://www.localcallingguide.com/xmllocalprefix.php?npa=" & strInputNPA & "&nxx=" & strInputNXX))
                     Response.Write("<br><br>Error accessing raw telephony data source.  Please try again later.")
                     Exit Sub
                 End Try
-
-                strCity = xmlNANPA.DocumentElement.SelectSingleNode("lca-data/prefix[npa='" & strInputNPA & "'][nxx='" & strInputNXX & "']/rc").InnerText
-                strStateProv = xmlNANPA.DocumentElement.SelectSingleNode("lca-data/prefix[npa='" & strInputNPA & "'][nxx='" & strInputNXX & "']/region").InnerText
-                strOCN = xmlNANPA.DocumentElement.SelectSingleNode("lca-data/prefix[npa='" & strInputNPA & "'][nxx='" & strInputNXX & "']/ocn").InnerText
-                strLECName = xmlNANPA.DocumentElement.SelectSingleNode("lca-data/prefix[npa='" & strInputNPA & "'][nxx='" & strInputNXX & "']/company-name").InnerText
             End Try
 
             ' The city ends up in folder and file names and inside single-quoted HREF attributes.
@@ -209,9 +212,8 @@ Partial Public Class AlmeRia
             strJSONTransRuleCache = """local"":["
             Dim strNXXListB As String = ""
             Dim strDownloadLink As String = ""
-            ' Keeps each build in its own folder down to the second. "hh" is a 12-hour hour with
-            ' no AM/PM marker.
-            Dim strSiteCode As String = "-" & strGWType & "-" & Date.Now.ToString("yyyy-MM-dd_hh-mm-ss")
+            ' Keeps each build in its own folder down to the second, with a 24-hour hour.
+            Dim strSiteCode As String = "-" & strGWType & "-" & Date.Now.ToString("yyyy-MM-dd_HH-mm-ss")
 
             ' InStr is a substring test against the constant lists. An empty region matches the
             ' first test, because InStr returns 1 for an empty search string.
@@ -405,6 +407,8 @@ Partial Public Class AlmeRia
 
                     If IsNothing(xmlNPA) = True Then
                         Response.Write("XML Load Failed")
+                        objResult.Close()
+                        If strGWType <> "JSON" Then CombinedFile.Close() : CombinedRawFile.Close()
                         Exit Sub
                     Else
                         bNPAMissing = True
@@ -636,18 +640,16 @@ Partial Public Class AlmeRia
                 ' aryExchanges is shared across the NPA loop and cleared here, so it only ever
                 ' holds the current NPA's local exchanges.
                 aryExchanges.Clear()
-                ' Each NPA adds "(\+1NPA(...))|". The trailing "|" is trimmed after the loop for
-                ' non-JSON output.
+                ' Each NPA adds "(\+1NPA(...))|". The trailing "|" is trimmed after the loop.
                 strRawFileCache = strRawFileCache & "(\+1" & npa & "(" & Left(strRawNPACache, InStrRev(strRawNPACache, "|") - 1) & "))|"
                 iSRCombinedCount = iSRCombinedCount + ilocalNormCount
             Next
 
+            ' Drops the trailing "|" and the ")" just before it, and the "^" … ")" wrapping restores
+            ' the ")". For "(\+1425(A))|(\+1206(B))|" the raw file (not written for JSON) and the
+            ' stored ruleset get "^(\+1425(A))|(\+1206(B))".
+            strRawFileCache = Left(strRawFileCache, InStrRev(strRawFileCache, "|") - 2)
             If strGWType <> "JSON" Then
-                ' Drops the trailing "|" and the ")" just before it, and the next line restores
-                ' the ")". For "(\+1425(A))|(\+1206(B))|" the file gets
-                ' "^(\+1425(A))|(\+1206(B))". JSON skips this trim, but the same "^" … ")"
-                ' wrapping is applied again when the ruleset is stored below.
-                strRawFileCache = Left(strRawFileCache, InStrRev(strRawFileCache, "|") - 2)
                 CombinedRawFile.WriteLine("^" & strRawFileCache & ")")
             End If
             If strGWType = "AudioCodes" Or strGWType = "Cisco" Then
@@ -691,7 +693,7 @@ Partial Public Class AlmeRia
                     ' The writer is closed first, so the script is fully flushed to disk before it
                     ' is signed.
                     FunctionHelper.SignScript(strFullFolderName, strCombinedFileName)
-                    strDownloadLink = "<B><A class='buttonlink' HREF='" & strFileName & "/" & strCombinedFileName & "'>DOWNLOAD " & strCombinedFileName & "</A></B><BR>"
+                    strDownloadLink = "<B><A class='buttonlink' HREF='" & Server.HtmlEncode(strFileName & "/" & strCombinedFileName) & "'>DOWNLOAD " & Server.HtmlEncode(strCombinedFileName) & "</A></B><BR>"
                 Case "Skype4B"
                     strFileCache = strFileCache & PSBuilder.BuildPSLocalRoute(strNamePrefix, iCSCombinedCount, strCity, strStateProv, strNXXListB, iExtAccessNum, strNPANXX, strOutboundTransRuleSuffix, strSimpleRules, strSIPTrunk, strBlockCallID, strBlockCallIDRepl, b7Digit, strCopyright)
                     strInternationalRoute = "[2-9]\d{5,14}" ' This makes an app expectation I do not like.
@@ -699,7 +701,7 @@ Partial Public Class AlmeRia
                     CombinedFile.WriteLine(strNXXListB)
                     CombinedFile.Close()
                     FunctionHelper.SignScript(strFullFolderName, strCombinedFileName)
-                    strDownloadLink = "<B><A class='buttonlink' HREF='" & strFileName & "/" & strCombinedFileName & "'>DOWNLOAD " & strCombinedFileName & "</A></B><BR>"
+                    strDownloadLink = "<B><A class='buttonlink' HREF='" & Server.HtmlEncode(strFileName & "/" & strCombinedFileName) & "'>DOWNLOAD " & Server.HtmlEncode(strCombinedFileName) & "</A></B><BR>"
                 Case "AudioCodes"
                     strFileCache = "[ NumberMapIp2Tel ]" & vbCrLf & vbCrLf & "FORMAT NumberMapIp2Tel_Index = NumberMapIp2Tel_ManipulationName, " &
                     "NumberMapIp2Tel_DestinationPrefix, NumberMapIp2Tel_SourcePrefix, NumberMapIp2Tel_SourceAddress, NumberMapIp2Tel_SrcHost, " &
@@ -710,11 +712,11 @@ Partial Public Class AlmeRia
                     CombinedFile.WriteLine(strFileCache)
                     ' PowerShell scripts are linked directly, while these text files are linked
                     ' through download.aspx.
-                    strDownloadLink = "<B><A class='buttonlink' HREF='download.aspx?file=" & strFileName & "/" & strCombinedFileName & "'>DOWNLOAD " & strCombinedFileName & "</A></B><BR>"
+                    strDownloadLink = "<B><A class='buttonlink' HREF='" & Server.HtmlEncode("download.aspx?file=" & strFileName & "/" & strCombinedFileName) & "'>DOWNLOAD " & Server.HtmlEncode(strCombinedFileName) & "</A></B><BR>"
                     CombinedFile.Close()
                 Case "Cisco"
                     CombinedFile.WriteLine(strFileCache)
-                    strDownloadLink = "<B><A class='buttonlink' HREF='download.aspx?file=" & strFileName & "/" & strCombinedFileName & "'>DOWNLOAD " & strCombinedFileName & "</A></B><BR>"
+                    strDownloadLink = "<B><A class='buttonlink' HREF='" & Server.HtmlEncode("download.aspx?file=" & strFileName & "/" & strCombinedFileName) & "'>DOWNLOAD " & Server.HtmlEncode(strCombinedFileName) & "</A></B><BR>"
                     CombinedFile.Close()
                 Case "JSON"
                     strJSONRouteCache &= "{""pattern"": ""^\+1(" & strNXXListB & ")""}],"
@@ -725,7 +727,7 @@ Partial Public Class AlmeRia
                     Response.Write(JSONQueryAPI(strCity, strCountryName, bNANPA))
                 Case "RawRegEx"
                     ' The link serves the raw regex file, and the combined file stays empty.
-                    strDownloadLink = "<B><A class='buttonlink' HREF='download.aspx?file=" & strFileName & "/" & strRawFileName & "'>DOWNLOAD " & strCombinedFileName & "</A></B><BR>"
+                    strDownloadLink = "<B><A class='buttonlink' HREF='" & Server.HtmlEncode("download.aspx?file=" & strFileName & "/" & strRawFileName) & "'>DOWNLOAD " & Server.HtmlEncode(strCombinedFileName) & "</A></B><BR>"
                     CombinedFile.Close()
             End Select
 

@@ -17,8 +17,8 @@ Partial Public Class AlmeRia
         ' The "?" makes only the last character of the national code optional, e.g. "0" becomes
         ' "0?", so routes match +CC0... as well as +CC...
         If bNatCodeinDisplay = True Then strNatCode = strNationalCode & "?" Else strNatCode = ""
-        ' The area code is written without quotes, as a JSON number.
-        Dim strAPIRegex As Object = "{""meta"": {""country"": """ & strCountryID & """,""areacode"": " & strInputNPA & strInputNXX & ",""city"": """ & strCity
+        ' The area code is written as a JSON string, so a leading zero (Italy) is kept.
+        Dim strAPIRegex As Object = "{""meta"": {""country"": """ & strCountryID & """,""areacode"": """ & strInputNPA & strInputNXX & """,""city"": """ & strCity
         If strStateProv <> "" Then strAPIRegex = strAPIRegex & """,""state/prov"": """ & strStateProv
         strAPIRegex = strAPIRegex & """,""apiversion"": """ & cAPIVersion & """},""data"": {""normrules"": {"
 
@@ -46,9 +46,11 @@ Partial Public Class AlmeRia
         ' arrCustomNormRule and arrCustomNormTranslation are read by the same index, so the
         ' translation array needs at least as many entries.
         If bCustomNormRules = True Then
+            strAPIRegex = strAPIRegex & """custom"": ["
             For i As Integer = 0 To UBound(arrCustomNormRule)
-                strAPIRegex = strAPIRegex & """custom"": [{""pattern"": """ & arrCustomNormRule(i) & """,""translation"": """ & arrCustomNormTranslation(i) & """}],"
+                strAPIRegex = strAPIRegex & "{""pattern"": """ & arrCustomNormRule(i) & """,""translation"": """ & arrCustomNormTranslation(i) & """},"
             Next
+            strAPIRegex = Left(strAPIRegex, Len(strAPIRegex) - 1) & "],"
         End If
 
         If strServiceNormRule <> "" Then strAPIRegex = strAPIRegex & """service"": {""pattern"": ""^" & strServiceNormRule & "$"",""translation"": ""$1""},"
@@ -85,11 +87,11 @@ Partial Public Class AlmeRia
         If strPremiumRuleBase <> "" Then strAPIRegex = strAPIRegex & """premium"": {""pattern"": ""^\+" & strCountryCode & strPremiumRuleBase & "$""},"
         If bNANPA = TriState.True Then SetNANPADialing()
         strAPIRegex = strAPIRegex & """national"": {""pattern"": ""^\+" & strCountryCode & strNatCode & strNationalRuleBase & "$""},"
-        strAPIRegex = strAPIRegex & """international"": {""pattern"": ""^\+" & strInternationalRoute & """},"
+        strAPIRegex = strAPIRegex & """international"": {""pattern"": ""^\+" & strInternationalRoute & """}"
 
-        ' Service and 310numbers are the last route entries. Service has no trailing comma and
-        ' 310numbers starts with one, so this order must be kept.
-        If strServiceNormRule <> "" Then strAPIRegex = strAPIRegex & """service"": {""pattern"": ""^\+?" & strServiceNormRule & "$""}"
+        ' International is the last route entry with no leading comma. Service and 310numbers,
+        ' which may be missing, each start with one, so this order must be kept.
+        If strServiceNormRule <> "" Then strAPIRegex = strAPIRegex & ",""service"": {""pattern"": ""^\+?" & strServiceNormRule & "$""}"
         If InStr(cCanadaProv, strStateProv) <> 0 And bNANPA = TriState.True Then strAPIRegex = strAPIRegex & ",""310numbers"": {""pattern"": ""^\+310\d{4}$""}"
         strAPIRegex = strAPIRegex & "},""outboundtranslation"": {"
 
@@ -126,9 +128,11 @@ Partial Public Class AlmeRia
         strAPIRegex = strAPIRegex & """service"": {""pattern"": ""^\+" & strServiceNormRule & "$"",""translation"": ""$1""},"
 
         If bCustomTrunkRules = True Then
+            strAPIRegex = strAPIRegex & """custom"": ["
             For i As Integer = 0 To UBound(arrCustomTrunkPattern)
-                strAPIRegex = strAPIRegex & """custom"": [{""pattern"": """ & arrCustomTrunkPattern(i) & """,""translation"": """ & arrCustomTrunkTranslation(i) & """}],"
+                strAPIRegex = strAPIRegex & "{""pattern"": """ & arrCustomTrunkPattern(i) & """,""translation"": """ & arrCustomTrunkTranslation(i) & """},"
             Next
+            strAPIRegex = Left(strAPIRegex, Len(strAPIRegex) - 1) & "],"
         End If
 
         ' The leading + is replaced by the international access code and carrier codes. For

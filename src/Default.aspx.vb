@@ -13,7 +13,7 @@ Partial Public Class AlmeRia
         Dim strReferrer As String = ""
         Dim strAPIKey As String = ""
         strAPIKey = Request.QueryString("apikey")
-        Dim DBConn As MySqlConnector.MySqlConnection = SkypeOptimizer.Helpers.DBHelper.GetDBConnectionVB()
+        Using DBConn As MySqlConnector.MySqlConnection = SkypeOptimizer.Helpers.DBHelper.GetDBConnectionVB()
         If Request.UrlReferrer Is Nothing Then
             strReferrer = ""
         Else
@@ -72,11 +72,13 @@ Partial Public Class AlmeRia
             RS = Command.ExecuteReader
             If RS.HasRows Then
                 Do While RS.Read()
-                    Me.strTollFreeRuleBase = RS.Item("TollFreeRuleBase")
-                    Me.strPremiumRuleBase = RS.Item("PremiumRuleBase")
+                    Me.strTollFreeRuleBase = "^" & RS.Item("TollFreeRuleBase")
+                    Me.strPremiumRuleBase = "^" & RS.Item("PremiumRuleBase")
                 Loop
             End If
             RS.Close()
+            If strTollFreeRuleBase = "^" Then strTollFreeRuleBase = "^\D$"
+            If strPremiumRuleBase = "^" Then strPremiumRuleBase = "^\D$"
 
             Dim match As Match = Regex.Match(strPhoneNumber, strTollFreeRuleBase)
             If match.Success Then
@@ -182,7 +184,7 @@ Partial Public Class AlmeRia
                         Do While RS.Read()
                             strCity = strCity & ", " & RS.Item("Region")
                             If RS.Item("AreaCode") <> 0 Then strRegionID = RS.Item("AreaCode")
-                            If strCountryID = "IT" Then strRegionID = "0" & strRegionID
+                            If strCountryID = "IT" And RS.Item("AreaCode") <> 0 Then strRegionID = "0" & strRegionID
                         Loop
                         strCity = Mid(strCity, 3)
                         RS.Close()
@@ -243,5 +245,6 @@ Partial Public Class AlmeRia
         Command.Parameters.AddWithValue("@IsValid", blValid)
         Command.Parameters.AddWithValue("@Results", strCondensedResults)
         RS = Command.ExecuteNonQuery
+        End Using
     End Sub
 End Class

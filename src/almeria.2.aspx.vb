@@ -45,7 +45,7 @@ Partial Class AlmeRia
             Case "JSON"
             Case Else 'If not writing to internal JSON file, create the script file for the ruleset
                 'Create directory for local rules
-                Dim strNameDate As String = "-" & strGWType & "-" & Date.Now.ToString("yyyy-MM-dd_hh-mm-ss")
+                Dim strNameDate As String = "-" & strGWType & "-" & Date.Now.ToString("yyyy-MM-dd_HH-mm-ss")
                 'Remove single quotes, if any
                 strNameDate = Replace(strNameDate, "'", "")
                 'Create partial filename prefix for the rules
@@ -111,7 +111,7 @@ Partial Class AlmeRia
         Call SignScript(strScriptDir, CSName)
         CombinedFile = Nothing
 
-        strDLlink = "<B><A class='buttonlink' HREF='" & CSNameDir & "/" & CSName & "'>DOWNLOAD " & CSName & "</A></B><BR>"
+        strDLlink = "<B><A class='buttonlink' HREF='" & Server.HtmlEncode(CSNameDir & "/" & CSName) & "'>DOWNLOAD " & Server.HtmlEncode(CSName) & "</A></B><BR>"
 
         If strCountryID = "NN" Then
             'Remove the temporary ruleset from Netsapiens DB

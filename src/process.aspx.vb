@@ -21,7 +21,7 @@ Partial Public Class AlmeRia
         Dim VisitorsUserAgent As String = Left(Request.UserAgent, 150)
         'Validate sign-in
         Dim APIKey As String = Request.QueryString("apikey")
-        Dim DBConnect As MySqlConnection = DBHelper.GetDBConnectionVB()
+        Using DBConnect As MySqlConnection = DBHelper.GetDBConnectionVB()
         'First, check API mode requests
         Dim CheckAPI As String
         If Request.UrlReferrer Is Nothing Then
@@ -65,14 +65,11 @@ Partial Public Class AlmeRia
         End If
         If FirstDigitsEntered = "" Then
             ErrorDescription = "First digit cannot be empty"
-        End If
-        If LastDigitsEntered = "" Then
+        ElseIf LastDigitsEntered = "" Then
             ErrorDescription = "Last digit cannot be empty"
-        End If
-        If FirstDigitsEntered >= LastDigitsEntered Then
+        ElseIf FirstDigitsEntered >= LastDigitsEntered Then
             ErrorDescription = "First digit must be less than last digit"
-        End If
-        If FirstDigitsEntered.Length <> LastDigitsEntered.Length Then
+        ElseIf FirstDigitsEntered.Length <> LastDigitsEntered.Length Then
             ErrorDescription = "Length of first and last digit must be equal"
         End If
         'If the range checks are good, process and write this out
@@ -103,5 +100,6 @@ Partial Public Class AlmeRia
         Command.Parameters.AddWithValue("@LastNormalized", LastDigitsEntered)
         Command.Parameters.AddWithValue("@Results", RangeString)
         RS = Command.ExecuteNonQuery
+        End Using
     End Sub
 End Class

@@ -65,8 +65,9 @@ Public Class emailupdates_aspx
                     Date.TryParse(RS.Item("LastUpdate"), LastUpdate)
                 End If
                 If DateDiff(DateInterval.Day, LastUpdate, Now()) > 14 Or IsNothing(RS.Item("XMLData")) Then
-                    xmlLocalPrefixDoc.Load("http://www.localcallingguide.com/xmllocalprefix.php?npa=" & strInputNPA & "&nxx=" & strInputNXX)
+                    xmlLocalPrefixDoc = FunctionHelper.GetXMLDataFromURL("http://www.localcallingguide.com/xmllocalprefix.php?npa=" & strInputNPA & "&nxx=" & strInputNXX)
                     If IsNothing(xmlLocalPrefixDoc) Then
+                        xmlLocalPrefixDoc = New Xml.XmlDocument
                         xmlLocalPrefixDoc.LoadXml(RS.Item("XMLData"))
                         bNewLocalNXXFile = False
                     Else
@@ -86,6 +87,7 @@ Public Class emailupdates_aspx
             If IsNothing(xmlLocalPrefixDoc) Then
                 Response.Write("XML Load Failed while accessing http://www.localcallingguide.com/xmllocalprefix.php?npa=" & strInputNPA & "&nxx=" & strInputNXX)
                 Response.Write("<br><br>Error accessing raw telephony data source.  Please try again later.")
+                dbconn.Close()
                 Return Nothing
             Else
                 bNewLocalNXXFile = True
@@ -175,7 +177,7 @@ Public Class emailupdates_aspx
                         Catch
                             Response.Write("ERROR PULLING PREFIX DATA FROM http://www.localcallingguide.com/xmlprefix.php?npa=" & strNPA & "<BR>")
                             Response.Flush()
-
+                            dbconn.Close()
                             Return New Object() {"ERROR-INVALID", "ERROR-INVALID"}
                         End Try
                         If IsNothing(NPARecord) Then
@@ -208,11 +210,12 @@ Public Class emailupdates_aspx
                 Catch
                     Response.Write("ERROR PULLING PREFIX DATA FROM http://www.localcallingguide.com/xmlprefix.php?npa=" & strNPA & "<BR>")
                     Response.Flush()
-
+                    dbconn.Close()
                     Return New Object() {"ERROR-INVALID", "ERROR-INVALID"}
                 End Try
                 If IsNothing(NPARecord) Then
                     Response.Write("XML Load Failed")
+                    dbconn.Close()
                     Exit Function
                 Else
                     bNewNPAFile = True
@@ -318,7 +321,7 @@ Public Class emailupdates_aspx
 
                 End If
             Next
-            If strGWType = "Lync" Or strGWType = "Skype4B" Or strGWType = "MSTeams" Then
+            If strGWType = "Lync" Or strGWType = "Skype4B" Or strGWType = "S4BOnline" Or strGWType = "MSTeams" Then
                 strLocalFileCache = "(" & strNPA & "(" & Left(strLocalFileCache, InStrRev(strLocalFileCache, "|") - 1) & "))"
             End If
 
@@ -368,7 +371,7 @@ Public Class emailupdates_aspx
         Next
 
         strRawFileCache = Left(strRawFileCache, InStrRev(strRawFileCache, "|") - 2)
-        If strGWType = "Lync" Or strGWType = "Skype4B" Or strGWType = "MSTeams" Then
+        If strGWType = "Lync" Or strGWType = "Skype4B" Or strGWType = "S4BOnline" Or strGWType = "MSTeams" Then
             strFileCache = strFileCache & BuildPSLocalRoute(strGWType, strNamePrefix, iCSCombinedCount, strCity, strStateProv, strTempFileCache, iExtAccessNum, bSIPTrunk, b7Digit, strBlockCallID, strOutboundTransRuleSuffix)
             strLyncFileCache = strLyncFileCache & BuildPSBasic(strGWType, strNamePrefix, iCSCombinedCount, strCity, strStateProv, strTempFileCache, iExtAccessNum, bSIPTrunk, b7Digit, strBlockCallID, strOutboundTransRuleSuffix)
             strFileCache = strLyncFileCache
@@ -402,13 +405,14 @@ Public Class emailupdates_aspx
             RS = Command.ExecuteNonQuery
         End If
 
+        dbconn.Close()
         Return New Object() {strFileCache, strRawFileCache}
     End Function
 
     Function BuildPSLocalRoute(ByVal strGWType, ByVal strNamePrefix, ByVal iCSCombinedCount, ByVal strCity, ByVal strStateProv, ByRef strTempFileCache, ByVal iExtAccessNum, ByVal bSIPTrunk, ByVal b7Digit, ByVal strBlockCallID, ByVal strOutboundTransRuleSuffix) As String
         Dim strRoute, strTrans As String
         Select Case strGWType
-            Case "MSTeams"
+            Case "MSTeams", "S4BOnline"
                 strRoute = "CsOnlineVoiceRoute"
                 strTrans = "CsTeamsTranslationRule"
             Case "Lync", "Skype4B"
@@ -426,7 +430,7 @@ Public Class emailupdates_aspx
     Function BuildPSBasic(ByVal strGWType, ByVal strNamePrefix, ByVal iCSCombinedCount, ByVal strCity, ByVal strStateProv, ByRef strTempFileCache, ByVal iExtAccessNum, ByVal bSIPTrunk, ByVal b7Digit, ByVal strBlockCallID, ByVal strOutboundTransRuleSuffix)
         Dim strRoute, strTrans As String
         Select Case strGWType
-            Case "MSTeams"
+            Case "MSTeams", "S4BOnline"
                 strRoute = "CsOnlineVoiceRoute"
                 strTrans = "CsTeamsTranslationRule"
             Case "Lync", "Skype4B"
@@ -444,7 +448,7 @@ Public Class emailupdates_aspx
     Function BuildCS7DigitRules(ByVal strGWType, ByVal strNPA, ByRef strFileCache, ByVal strNamePrefix, ByVal strCity, ByVal strStateProv, ByVal bSIPTrunk, ByVal strBlockCallID, ByVal strBlockCallIDPattern)
         Dim strTrans As String
         Select Case strGWType
-            Case "MSTeams"
+            Case "MSTeams", "S4BOnline"
                 strTrans = "CsTeamsTranslationRule"
             Case "Lync", "Skype4B"
                 strTrans = "CsOutboundTranslationRule"
@@ -502,6 +506,7 @@ Public Class emailupdates_aspx
             smtp.Connect("smtp.sendgrid.net", 587, MailKit.Security.SecureSocketOptions.StartTls)
             smtp.Authenticate("apikey", "YOUR_SENDGRID_API_KEY")
             smtp.Send(message)
+            smtp.Disconnect(True)
 
             Response.Write("Email sent.<BR>")
             Response.Flush()
@@ -513,7 +518,7 @@ Public Class emailupdates_aspx
             Dim q
             q = Command.ExecuteNonQuery
         Catch ex As Exception
-            Response.Write(ex.ToString().Substring(0, 150))
+            Response.Write(Left(ex.ToString(), 150))
             Response.Flush()
             strSQL = "INSERT INTO EmailLog (RulesetID,Date,EmailAddress,Result) VALUES (@RulesetID, @Date, @EmailAddress, @Result);"
             Response.Write(strSQL)
@@ -521,11 +526,12 @@ Public Class emailupdates_aspx
             Command.Parameters.AddWithValue("@RulesetID", strRulesetID)
             Command.Parameters.AddWithValue("@Date", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
             Command.Parameters.AddWithValue("@EmailAddress", strEmail)
-            Command.Parameters.AddWithValue("@Result", ex.ToString().Substring(0, 500))
+            Command.Parameters.AddWithValue("@Result", Left(ex.ToString(), 500))
             Dim r
             r = Command.ExecuteNonQuery
 
         End Try
+        dbconn.Close()
 
     End Sub
 
@@ -575,6 +581,7 @@ Public Class emailupdates_aspx
         UserClass = Command.ExecuteScalar()
         If UserClass <> "Admin" Then
             Response.Write("You must be an administrator to run this function")
+            dbconn.Close()
             Response.End()
         End If
 
@@ -658,6 +665,7 @@ Public Class emailupdates_aspx
                     Command.Parameters.AddWithValue("@Date", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
                     Command.Parameters.AddWithValue("@EmailAddress", strEmail)
                     Dim rowsInserted = Command.ExecuteNonQuery
+                    dbconn3.Close()
                 End If
                 dbconn2.Close()
             End If

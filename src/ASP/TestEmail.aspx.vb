@@ -79,12 +79,14 @@ Public Class testemail_aspx
             ' Send blocks until the relay accepts or refuses. Any failure (login, TLS handshake,
             ' address) lands in the Catch and is shown on the page.
             smtpMail.Send(sendMail)
+            sendMail.Dispose()
+            smtpMail.Dispose()
             Response.Write("Email sent." & "<BR>")
             Response.Flush()
 
         Catch ex As Exception
             ' Only the first 150 characters of the exception text are shown.
-            Response.Write(ex.ToString.Substring(0, 150))
+            Response.Write(Left(ex.ToString, 150))
             Response.Flush()
         End Try
 

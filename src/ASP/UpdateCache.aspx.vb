@@ -49,6 +49,7 @@ Partial Class updatecache_aspx
         Dim UserClass As Object = Command.ExecuteScalar
         If UserClass <> "Admin" Then
             Response.Write("Must be an administrator to run this function")
+            Connection.Close()
             Response.End()
         End If
         SQL = "CALL CacheBuilder"

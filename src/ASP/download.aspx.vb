@@ -13,6 +13,11 @@ Partial Class download_aspx
     End Sub
 
     Private Sub DownloadFile(ByVal fname)
+        ' Only files under the rulesets folder (beside the site, where the links point) are served.
+        If Not System.IO.Path.GetFullPath(fname).StartsWith(System.IO.Path.GetFullPath("rulesets") & System.IO.Path.DirectorySeparatorChar) Then
+            Response.StatusCode = 404
+            Response.End()
+        End If
         Dim name As String = System.IO.Path.GetFileName(fname)
         ' add the header that specifies the default filename for the 
         ' Download/SaveAs dialog 

@@ -53,6 +53,22 @@ Public Class AdminTests
     End Sub
 
     <Fact>
+    Public Sub EmailUpdatesBuildsFromTheCacheWhileTheServiceIsDown()
+        Sql("DELETE FROM Rulesets WHERE Email <> ''")
+        Fetch("process.aspx", "UserID=" & WebUser & "&CountryID=CA&NPA=604&NXX=250&GWType=MSTeams&Email=same@updates.example")
+        Dim same = Sql("SELECT ID FROM Rulesets WHERE Email = 'same@updates.example'")
+        Sql("UPDATE Rulesets SET Date = Date - INTERVAL 90 DAY WHERE Email <> ''")
+        Sql("UPDATE NANPA_Prefix SET LastUpdate = CURDATE() - INTERVAL 90 DAY WHERE Prefix = '604250'")
+        ' The calling-guide stand-in is stopped, and stubs/start.sh starts it again.
+        Process.GetProcessById(CInt(File.ReadAllText("/run/almeria-stand-ins.pid"))).Kill()
+        Try
+            Assert.Contains("Checking Ruleset #" & same & " (604-250)...No change.", Fetch("EmailUpdates.aspx", "UserID2=" & Admin).Item2)
+        Finally
+            Process.Start("bash", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/start.sh")).WaitForExit()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TestEmailArrivesInTheSpool()
         Dim before = Directory.GetFiles(MailSpool, "*.eml")
         Assert.Contains("Email sent.", Fetch("TestEmail.aspx").Item2)

@@ -105,6 +105,7 @@ Public Class NorthAmericaTests
         Sql("DELETE FROM NANPA_Prefix WHERE Prefix = '206200'")
         Dim first = Fetch("api/?apikey=" & ApiKey & "&CountryID=US&NPA=206&NXX=200").Item2
         Assert.Contains("""city"": ""Seattle""", first)
+        Assert.Matches(CStr(Sql("SELECT CAST(UNCOMPRESS(Ruleset) AS CHAR) FROM NANPA_Prefix WHERE Prefix = '206200'")), "+12062000123")
         Assert.Equal("9101", Sql("SELECT OCN FROM NANPA_Prefix WHERE Prefix = '206200' AND LastUpdate = CURDATE()"))
         Assert.Equal("Emerald Sound Telephone Co", Sql("SELECT LECName FROM NANPA_LEC WHERE OCN = '9101'"))
         Assert.Equal("US", Sql("SELECT CountryID FROM NANPA_NPA WHERE NPA = '206' AND LastUpdate IS NOT NULL"))

@@ -50,6 +50,15 @@ Public Class SiteTests
     End Sub
 
     <Fact>
+    Public Sub ApisAnswerMoreRequestsThanTheConnectionPoolHolds()
+        ' The pool holds 100 connections, so each request must give its own back.
+        For i As Integer = 1 To 101
+            Assert.Equal(200, Fetch("regexrangeapi/?apikey=" & ApiKey & "&first=1250&last=1399").Item1)
+            Assert.Equal(200, Fetch("rnlapi/?apikey=" & ApiKey & "&phonenumber=442079460000").Item1)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub NumberLookupApiRefusesAMissingKey()
         Dim result = Fetch("rnlapi/?phonenumber=442079460000")
         Assert.Equal(403, result.Item1)
@@ -62,10 +71,28 @@ Public Class SiteTests
         Assert.Equal(200, result.Item1)
         Dim json = New JavaScriptSerializer().DeserializeObject(result.Item2)
         Assert.Equal("London", json("meta")("city"))
-        Assert.Equal(20, json("meta")("areacode"))
+        Assert.Equal("20", json("meta")("areacode"))
         Assert.Equal("+4420$1", json("data")("normrules")("local")(0)("translation"))
         Assert.Equal("^\+?(1\d\d|999|112)$", json("data")("routes")("service")("pattern"))
         Assert.Equal("0$1", json("data")("outboundtranslation")("national")("translation"))
+        ' An Italian area code keeps its leading zero.
+        Dim rome = New JavaScriptSerializer().DeserializeObject(Fetch("api/?apikey=" & ApiKey & "&CountryID=IT&RegionID=24").Item2)
+        Assert.Equal("06", rome("meta")("areacode"))
+        Assert.Equal("+39$1", rome("data")("normrules")("national")("translation"))
+    End Sub
+
+    <Fact>
+    Public Sub DialPlanApiListsEveryCustomRuleOfACountryWithoutServiceNumbers()
+        Sql("REPLACE INTO DialRules (CountryID, CountryName, CountryCode, NationalCode, NationalRuleBase, InternationalCode, CustomNormRules, CustomNormTranslations, CustomTrunkPatterns, CustomTrunkTranslations) " &
+            "VALUES ('XT', 'Testland', '999', '0', '[1-9]\\d{6}', '00', @p0, @p1, @p2, @p3)", "^(5\d{3})$" & vbLf & "^(6\d{3})$", "+9995$1" & vbLf & "+9996$1",
+            "^\+9995(\d{3})$" & vbLf & "^\+9996(\d{3})$", "5$1" & vbLf & "6$1")
+        Sql("REPLACE INTO AreaCodes (ID, CountryID, AreaCode, Region) VALUES (900, 'XT', 5, 'Testville')")
+        Dim body As String = Fetch("api/?apikey=" & ApiKey & "&CountryID=XT&RegionID=900").Item2
+        Assert.DoesNotMatch(",\s*[}\]]", body)
+        Dim json = New JavaScriptSerializer().DeserializeObject(body)
+        Assert.Equal({"^(5\d{3})$", "^(6\d{3})$"}, CType(json("data")("normrules")("custom"), Object()).Select(Function(r) CStr(r("pattern"))).ToArray())
+        Assert.Equal({"5$1", "6$1"}, CType(json("data")("outboundtranslation")("custom"), Object()).Select(Function(r) CStr(r("translation"))).ToArray())
+        Assert.False(json("data")("routes").ContainsKey("service"))
     End Sub
 
     <Fact>
@@ -89,11 +116,11 @@ Public Class SiteTests
     ''' <summary>
     ''' Posts the entry form for a British region and reads the script its download link names.
     ''' </summary>
-    Private Function BuildScript(ByVal strGWType As String, ByVal strExtra As String) As String
+    Private Function BuildScript(ByVal strGWType As String, ByVal strExtra As String, Optional ByVal strName As String = "Manchester") As String
         Dim page = Fetch("process.aspx", "UserID=" & WebUser & "&CountryID=GB&RegionID=4&GWType=" & strGWType & strExtra)
         Assert.Contains("Ruleset build completed!", page.Item2)
-        Dim link As String = Regex.Match(page.Item2, "HREF='\.\./(rulesets/[^']+\.ps1)'").Groups(1).Value
-        Assert.EndsWith("/GB-Manchester-" & strGWType & ".ps1", link)
+        Dim link As String = WebUtility.HtmlDecode(Regex.Match(page.Item2, "HREF='\.\./(rulesets/[^']+\.ps1)'").Groups(1).Value)
+        Assert.EndsWith("/GB-" & strName & "-" & strGWType & ".ps1", link)
         Dim script = Fetch(link)
         Assert.Equal(200, script.Item1)
         Assert.Equal(script.Item2, Fetch("download.aspx?file=./" & link).Item2)
@@ -108,6 +135,11 @@ Public Class SiteTests
         Assert.Contains("New-CsOnlineVoiceRoute -Identity 'GB-Manchester-Mobile' -NumberPattern '^\+44(7[1-57-9]\d{8})$'", script)
         Assert.Contains("New-CsTeamsTranslationRule -Identity 'GB-Manchester-National' -Pattern '^\+44([1-9]\d{8,9})(;ext=\d+)?$' -Translation '0$1'", script)
         Assert.Contains("New-CsOnlineVoiceRoutingPolicy -Identity $DialPlan", script)
+    End Sub
+
+    <Fact>
+    Public Sub WebBuildLinksTheScriptOfACustomNameWithAnApostrophe()
+        BuildScript("MSTeams", "&CustomRule=St%20John%27s", "StJohn's")
     End Sub
 
     <Fact>
