@@ -14,6 +14,16 @@ Public Class AdminTests
         Return Directory.GetFiles(MailSpool, "*.eml").Except(before).Select(Function(f) File.ReadAllText(f)).ToArray()
     End Function
 
+    ''' <summary>
+    ''' Builds a ruleset with an e-mail address through the entry form, dates it past the 60 days that
+    ''' EmailUpdates waits, and returns its ID.
+    ''' </summary>
+    Private Shared Function OldRuleset(ByVal strForm As String, ByVal strEmail As String) As Object
+        Fetch("process.aspx", "UserID=" & WebUser & "&" & strForm & "&Email=" & strEmail)
+        Sql("UPDATE Rulesets SET Date = Date - INTERVAL 90 DAY WHERE Email = @p0", strEmail)
+        Return Sql("SELECT ID FROM Rulesets WHERE Email = @p0", strEmail)
+    End Function
+
     <Fact>
     Public Sub UpdateCacheMarksTheNorthAmericanCacheStaleForAdminsOnly()
         Fetch("api/?apikey=" & ApiKey & "&CountryID=US&NPA=425&NXX=555")
@@ -30,11 +40,8 @@ Public Class AdminTests
     <Fact>
     Public Sub EmailUpdatesMailsChangedRulesetsAndLogsUnchangedOnes()
         Sql("DELETE FROM Rulesets WHERE Email <> ''")
-        Fetch("process.aspx", "UserID=" & WebUser & "&CountryID=US&NPA=425&NXX=555&GWType=AudioCodes&Email=changed@updates.example")
-        Fetch("process.aspx", "UserID=" & WebUser & "&CountryID=CA&NPA=604&NXX=250&GWType=MSTeams&Email=same@updates.example")
-        Dim changed = Sql("SELECT ID FROM Rulesets WHERE Email = 'changed@updates.example'")
-        Dim same = Sql("SELECT ID FROM Rulesets WHERE Email = 'same@updates.example'")
-        Sql("UPDATE Rulesets SET Date = Date - INTERVAL 90 DAY WHERE Email <> ''")
+        Dim changed = OldRuleset("CountryID=US&NPA=425&NXX=555&GWType=AudioCodes", "changed@updates.example")
+        Dim same = OldRuleset("CountryID=CA&NPA=604&NXX=250&GWType=MSTeams", "same@updates.example")
         Sql("UPDATE Rulesets SET Ruleset = COMPRESS('^(\\+1425(55))') WHERE ID = @p0", changed)
         Sql("UPDATE NANPA_Prefix SET LastUpdate = CURDATE() - INTERVAL 90 DAY WHERE Prefix = '604250'")
         Dim before = Directory.GetFiles(MailSpool, "*.eml")
@@ -55,9 +62,7 @@ Public Class AdminTests
     <Fact>
     Public Sub EmailUpdatesBuildsFromTheCacheWhileTheServiceIsDown()
         Sql("DELETE FROM Rulesets WHERE Email <> ''")
-        Fetch("process.aspx", "UserID=" & WebUser & "&CountryID=CA&NPA=604&NXX=250&GWType=MSTeams&Email=same@updates.example")
-        Dim same = Sql("SELECT ID FROM Rulesets WHERE Email = 'same@updates.example'")
-        Sql("UPDATE Rulesets SET Date = Date - INTERVAL 90 DAY WHERE Email <> ''")
+        Dim same = OldRuleset("CountryID=CA&NPA=604&NXX=250&GWType=MSTeams", "same@updates.example")
         Sql("UPDATE NANPA_Prefix SET LastUpdate = CURDATE() - INTERVAL 90 DAY WHERE Prefix = '604250'")
         ' The calling-guide stand-in is stopped, and stubs/start.sh starts it again.
         Process.GetProcessById(CInt(File.ReadAllText("/run/almeria-stand-ins.pid"))).Kill()
