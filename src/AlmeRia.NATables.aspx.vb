@@ -23,9 +23,9 @@ Partial Public Class AlmeRia
     Protected Sub MakeNATables(ByVal strInputNPA As String, ByVal strInputNXX As String, ByVal strGWType As String, ByVal b7Digit As Boolean, ByVal strBlockPrem As String, ByVal iExtAccessNum As String, ByVal strCallerID As String, ByVal strEmail As String)
 
         'create a tablebase to temporarily store ranges
-        Dim arrageTable(,) As Object = New Object(0, 0) {}
+        Dim arrLocalTable(,) As Object = New Object(0, 0) {}
         ' This is the side table for the 7-digit rules. It is filled only when b7Digit is True.
-        Dim arrnXXTable(,) As Object = New Object(0, 0) {}
+        Dim arrNormTable(,) As Object = New Object(0, 0) {}
 
         ' bSkipRangeCheck is a class-level flag, so it is reset on every build. The main tables
         ' get this value, while the 7-digit side tables always pass True.
@@ -52,8 +52,8 @@ Partial Public Class AlmeRia
 
         ' These are untyped, so calls on them are late-bound. That is why the lower-case
         ' appendChild resolves.
-        Dim objProcessingInstruction
-        Dim objDOMPrefix
+        Dim objRoot
+        Dim objData
 
         'Create XML objects to hold the prefix data
         Dim xmlNANPA As New XmlDocument()
@@ -94,10 +94,10 @@ Partial Public Class AlmeRia
                         ' A successful refresh starts a new cache document (root/lca-data). Its
                         ' prefix elements are added inside the NPA loop, and it is saved after the
                         ' loop because bMissing is True.
-                        objProcessingInstruction = xmlNANPAFinal.CreateElement("root")
-                        xmlNANPAFinal.AppendChild(objProcessingInstruction)
-                        objDOMPrefix = xmlNANPAFinal.CreateElement("lca-data")
-                        objProcessingInstruction.appendChild(objDOMPrefix)
+                        objRoot = xmlNANPAFinal.CreateElement("root")
+                        xmlNANPAFinal.AppendChild(objRoot)
+                        objData = xmlNANPAFinal.CreateElement("lca-data")
+                        objRoot.appendChild(objData)
                         bMissing = True
                     End If
 
@@ -127,10 +127,10 @@ Partial Public Class AlmeRia
 
             bMissing = True
 
-            objProcessingInstruction = xmlNANPAFinal.CreateElement("root")
-            xmlNANPAFinal.AppendChild(objProcessingInstruction)
-            objDOMPrefix = xmlNANPAFinal.CreateElement("lca-data")
-            objProcessingInstruction.appendChild(objDOMPrefix)
+            objRoot = xmlNANPAFinal.CreateElement("root")
+            xmlNANPAFinal.AppendChild(objRoot)
+            objData = xmlNANPAFinal.CreateElement("lca-data")
+            objRoot.appendChild(objData)
 
 
         End If
@@ -313,8 +313,8 @@ Partial Public Class AlmeRia
             End If
 
 
-            Dim iNRCombinedCount As Integer = 0
-            Dim iSRCombinedCount As Integer = 0
+            Dim iTotalCount As Integer = 0
+            Dim iTotalLocal As Integer = 0
             ' Route numbers start at 1 and go up each time a chunk of NPA groups is flushed.
             iCSCombinedCount = 1
 
@@ -333,21 +333,21 @@ Partial Public Class AlmeRia
                     If iNPANum < aryNPAs.Count And strGWType <> "JSON" Then Response.Write(", ")
                 End If
 
-                Dim strNormRouteCache As String = ""
-                Dim strNormRuleCache As String = ""
-                Dim strNXXListA As String = ""
+                Dim strLocalRange3 As String = ""
+                Dim strLocalMultiRange2 As String = ""
+                Dim strLocalMultiRange3 As String = ""
 
-                Dim strNRRouteCache As String = ""
-                Dim strNRTransRuleCache As String = ""
-                Dim strNRNXXList As String = ""
+                Dim strNormRange3 As String = ""
+                Dim strNormMultiRange2 As String = ""
+                Dim strNormMultiRange3 As String = ""
 
                 strRouteCache = ""
                 Dim strRawNPACache As String = ""
                 strNormLocalFileCache = ""
                 ' Each NPA starts with one empty column. Rows 0 to 2 hold the fields passed to
                 ' FormatOutput, and row 2 entries with commas are wrapped in brackets.
-                ReDim arrageTable(2, 0)
-                ReDim arrnXXTable(2, 0)
+                ReDim arrLocalTable(2, 0)
+                ReDim arrNormTable(2, 0)
 
                 'Now get records for each exchange and merge them if appropriate
                 Dim xmlNPA As XmlDocument = New XmlDocument()
@@ -383,18 +383,18 @@ Partial Public Class AlmeRia
                                 Dim codes As Xml.XmlNodeList = xmlNPA.DocumentElement.SelectNodes("prefixdata/nxx")
                                 xmlNPA = Nothing
                                 bNPAMissing = True
-                                Dim objPI2 = xmlNPAFinal.CreateElement("root")
-                                xmlNPAFinal.AppendChild(objPI2)
+                                Dim objNXXRoot = xmlNPAFinal.CreateElement("root")
+                                xmlNPAFinal.AppendChild(objNXXRoot)
 
                                 Dim currEx As XmlElement
                                 For Each currEx In codes
                                     Dim currExExchange As String = currEx.InnerText
                                     Dim objPrefixData = xmlNPAFinal.createElement("prefixdata")
-                                    objPI2.appendChild(objPrefixData)
+                                    objNXXRoot.appendChild(objPrefixData)
 
-                                    Dim objNNXX = xmlNPAFinal.createElement("nxx")
-                                    objNNXX.InnerText = currExExchange
-                                    objPrefixData.appendChild(objNNXX)
+                                    Dim objNXX = xmlNPAFinal.createElement("nxx")
+                                    objNXX.InnerText = currExExchange
+                                    objPrefixData.appendChild(objNXX)
                                 Next
                             End If
                         Else
@@ -414,19 +414,19 @@ Partial Public Class AlmeRia
                         bNPAMissing = True
                         Dim codes As Xml.XmlNodeList = xmlNPA.DocumentElement.SelectNodes("prefixdata/nxx")
 
-                        Dim objPI2 = xmlNPAFinal.CreateElement("root")
-                        xmlNPAFinal.AppendChild(objPI2)
+                        Dim objNXXRoot = xmlNPAFinal.CreateElement("root")
+                        xmlNPAFinal.AppendChild(objNXXRoot)
 
                         Dim currEx As XmlElement
                         For Each currEx In codes
                             Dim currExExchange As String = currEx.InnerText
 
                             Dim objPrefixData = xmlNPAFinal.CreateElement("prefixdata")
-                            objPI2.appendChild(objPrefixData)
+                            objNXXRoot.appendChild(objPrefixData)
 
-                            Dim objNNXX = xmlNPAFinal.CreateElement("nxx")
-                            objNNXX.InnerText = currExExchange
-                            objPrefixData.appendChild(objNNXX)
+                            Dim objNXX = xmlNPAFinal.CreateElement("nxx")
+                            objNXX.InnerText = currExExchange
+                            objPrefixData.appendChild(objNXX)
                         Next
                     End If
                 End If
@@ -452,11 +452,11 @@ Partial Public Class AlmeRia
                 'Now query the lca-npa file for available exchanges in each area code
                 Dim arrExchanges As Xml.XmlNodeList = xmlNPAFinal.DocumentElement.SelectNodes("prefixdata/nxx")
 
-                Dim aryExExchanges As New Specialized.StringDictionary()
+                Dim aryAllExchanges As New Specialized.StringDictionary()
 
-                For Each currExEx As XmlElement In arrExchanges
-                    Dim currExExchange As String = currExEx.InnerText
-                    If aryExExchanges.ContainsKey(currExExchange) = False Then aryExExchanges.Add(currExExchange, currExExchange)
+                For Each currAllEx As XmlElement In arrExchanges
+                    Dim currExExchange As String = currAllEx.InnerText
+                    If aryAllExchanges.ContainsKey(currExExchange) = False Then aryAllExchanges.Add(currExExchange, currExExchange)
                 Next
 
                 Dim strPathtoExchanges As String = "lca-data/prefix[npa='" & npa & "']/nxx"
@@ -468,7 +468,7 @@ Partial Public Class AlmeRia
                         aryExchanges.Add(currExchange, currExchange)
                         If bMissing = True Then
                             Dim objPrefix = xmlNANPAFinal.createElement("prefix")
-                            objDOMPrefix.appendChild(objPrefix)
+                            objData.appendChild(objPrefix)
 
                             Dim objNPA = xmlNANPAFinal.createElement("npa")
                             objNPA.InnerText = npa
@@ -501,45 +501,45 @@ Partial Public Class AlmeRia
                     End If
                 Next
 
-                Dim ilocalNormCount As Integer = 0
-                Dim iLocalNXXCount As Integer = 0
+                Dim iLocalCount As Integer = 0
+                Dim iNormLocalCount As Integer = 0
                 ' The first NXX digit runs 2 to 9, since NANP exchange codes never start with 0 or
-                ' 1. Each hundreds/tens/units triple is tested as a string key, e.g. 2, 0, 1 gives
-                ' "201".
-                For strhundredspace As Integer = 2 To 9
-                    Dim strIANList As String = ""
-                    Dim strNNXXList As String = ""
-                    Dim strNRIANList As String = ""
-                    Dim strNRNNXXList As String = ""
-                    Dim strtenspace As Integer
-                    For strtenspace = 0 To 9
-                        Dim strNNXXRange As String = ""
-                        For strhundred As Integer = 0 To 9
-                            If aryExchanges.ContainsKey(strhundredspace & strtenspace & strhundred) = True Then
-                                strNNXXRange = NANPABuilder.AddToRange(strNNXXRange, strhundred)
+                ' 1. Each first, second and third digit is tested as one string key, e.g. 2, 0, 1
+                ' gives "201".
+                For iPrefix1 As Integer = 2 To 9
+                    Dim strLocalRange2 As String = ""
+                    Dim strLocal2DigitRange As String = ""
+                    Dim strNormRange2 As String = ""
+                    Dim strNorm2DigitRange As String = ""
+                    Dim iPrefix2 As Integer
+                    For iPrefix2 = 0 To 9
+                        Dim strLocalRange1 As String = ""
+                        For iPrefix3 As Integer = 0 To 9
+                            If aryExchanges.ContainsKey(iPrefix1 & iPrefix2 & iPrefix3) = True Then
+                                strLocalRange1 = NANPABuilder.AddToRange(strLocalRange1, iPrefix3)
                             End If
                         Next
                         ' Copied before the first call, so the 7-digit table is built from the
                         ' same digit list even if that call changes its argument.
-                        Dim strANNXXRange As String = strNNXXRange
-                        Call NANPABuilder.Build10LevelRange(strNNXXRange, strIANList, strNXXListA, strNNXXList, arrageTable, ilocalNormCount, aryExExchanges, npa, strhundredspace, strtenspace, strGWType, bSkipRangeCheck)
-                        If b7Digit = True Then Call NANPABuilder.Build10LevelRange(strANNXXRange, strNRIANList, strNRNXXList, strNRNNXXList, arrnXXTable, iLocalNXXCount, aryExExchanges, npa, strhundredspace, strtenspace, strGWType, True)
+                        Dim strNormRange1 As String = strLocalRange1
+                        Call NANPABuilder.Build10LevelRange(strLocalRange1, strLocalRange2, strLocalMultiRange3, strLocal2DigitRange, arrLocalTable, iLocalCount, aryAllExchanges, npa, iPrefix1, iPrefix2, strGWType, bSkipRangeCheck)
+                        If b7Digit = True Then Call NANPABuilder.Build10LevelRange(strNormRange1, strNormRange2, strNormMultiRange3, strNorm2DigitRange, arrNormTable, iNormLocalCount, aryAllExchanges, npa, iPrefix1, iPrefix2, strGWType, True)
 
                     Next
-                    Call NANPABuilder.Build100LevelRange(strIANList, strNormRouteCache, strNormRuleCache, strNNXXList, arrageTable, ilocalNormCount, aryExExchanges, npa, strhundredspace, strtenspace, strGWType, bSkipRangeCheck)
-                    If b7Digit = True Then Call NANPABuilder.Build100LevelRange(strNRIANList, strNRRouteCache, strNRTransRuleCache, strNRNNXXList, arrnXXTable, iLocalNXXCount, aryExExchanges, npa, strhundredspace, strtenspace, strGWType, True)
+                    Call NANPABuilder.Build100LevelRange(strLocalRange2, strLocalRange3, strLocalMultiRange2, strLocal2DigitRange, arrLocalTable, iLocalCount, aryAllExchanges, npa, iPrefix1, iPrefix2, strGWType, bSkipRangeCheck)
+                    If b7Digit = True Then Call NANPABuilder.Build100LevelRange(strNormRange2, strNormRange3, strNormMultiRange2, strNorm2DigitRange, arrNormTable, iNormLocalCount, aryAllExchanges, npa, iPrefix1, iPrefix2, strGWType, True)
                 Next
 
-                Call NANPABuilder.BuildFinalRange(strNormRouteCache, strNormRuleCache, strNXXListA, ilocalNormCount, arrageTable, npa, strGWType)
-                If b7Digit = True Then Call NANPABuilder.BuildFinalRange(strNRRouteCache, strNRTransRuleCache, strNRNXXList, iLocalNXXCount, arrnXXTable, npa, strGWType)
+                Call NANPABuilder.BuildFinalRange(strLocalRange3, strLocalMultiRange2, strLocalMultiRange3, iLocalCount, arrLocalTable, npa, strGWType)
+                If b7Digit = True Then Call NANPABuilder.BuildFinalRange(strNormRange3, strNormMultiRange2, strNormMultiRange3, iNormLocalCount, arrNormTable, npa, strGWType)
 
-                For j As Integer = 0 To UBound(arrageTable, 2)
-                    If InStr(arrageTable(2, j), ",") <> 0 Then
-                        strRouteCache = strRouteCache & OutputBuilder.FormatOutput(j, strGWType, arrageTable(0, j), arrageTable(1, j), "[" & arrageTable(2, j) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
-                        strRawNPACache = strRawNPACache & OutputBuilder.FormatOutput(j, "Raw", arrageTable(0, j), arrageTable(1, j), "[" & arrageTable(2, j) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                For j As Integer = 0 To UBound(arrLocalTable, 2)
+                    If InStr(arrLocalTable(2, j), ",") <> 0 Then
+                        strRouteCache = strRouteCache & OutputBuilder.FormatOutput(j, strGWType, arrLocalTable(0, j), arrLocalTable(1, j), "[" & arrLocalTable(2, j) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                        strRawNPACache = strRawNPACache & OutputBuilder.FormatOutput(j, "Raw", arrLocalTable(0, j), arrLocalTable(1, j), "[" & arrLocalTable(2, j) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
                     Else
-                        strRouteCache = strRouteCache & OutputBuilder.FormatOutput(j, strGWType, arrageTable(0, j), arrageTable(1, j), arrageTable(2, j), iExtAccessNum, strCallerID, "Local", strNamePrefix)
-                        strRawNPACache = strRawNPACache & OutputBuilder.FormatOutput(j, "Raw", arrageTable(0, j), arrageTable(1, j), arrageTable(2, j), iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                        strRouteCache = strRouteCache & OutputBuilder.FormatOutput(j, strGWType, arrLocalTable(0, j), arrLocalTable(1, j), arrLocalTable(2, j), iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                        strRawNPACache = strRawNPACache & OutputBuilder.FormatOutput(j, "Raw", arrLocalTable(0, j), arrLocalTable(1, j), arrLocalTable(2, j), iExtAccessNum, strCallerID, "Local", strNamePrefix)
                     End If
                 Next
 
@@ -550,11 +550,11 @@ Partial Public Class AlmeRia
 
                 'fill the 7-digit side tables
                 If b7Digit = True Then
-                    For j As Integer = 0 To UBound(arrnXXTable, 2)
-                        If InStr(arrnXXTable(2, j), ",") <> 0 Then
-                            strNormLocalFileCache = strNormLocalFileCache & OutputBuilder.FormatOutput(j, strGWType, arrnXXTable(0, j), arrnXXTable(1, j), "[" & arrnXXTable(2, j) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                    For j As Integer = 0 To UBound(arrNormTable, 2)
+                        If InStr(arrNormTable(2, j), ",") <> 0 Then
+                            strNormLocalFileCache = strNormLocalFileCache & OutputBuilder.FormatOutput(j, strGWType, arrNormTable(0, j), arrNormTable(1, j), "[" & arrNormTable(2, j) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
                         Else
-                            strNormLocalFileCache = strNormLocalFileCache & OutputBuilder.FormatOutput(j, strGWType, arrnXXTable(0, j), arrnXXTable(1, j), arrnXXTable(2, j), iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                            strNormLocalFileCache = strNormLocalFileCache & OutputBuilder.FormatOutput(j, strGWType, arrNormTable(0, j), arrNormTable(1, j), arrNormTable(2, j), iExtAccessNum, strCallerID, "Local", strNamePrefix)
                         End If
                     Next
 
@@ -594,7 +594,7 @@ Partial Public Class AlmeRia
                             strNXXListB = strRouteCache
                             iCSCombinedCount = iCSCombinedCount + 1
                         End If
-                        iNRCombinedCount = iNRCombinedCount + ilocalNormCount
+                        iTotalCount = iTotalCount + iLocalCount
                     Case "Skype4B"
                         If Len(strNXXListB) + Len(strRouteCache) < 1000 Then
                             If Len(strNXXListB) = 0 Then
@@ -607,7 +607,7 @@ Partial Public Class AlmeRia
                             strNXXListB = strRouteCache
                             iCSCombinedCount = iCSCombinedCount + 1
                         End If
-                        iNRCombinedCount = iNRCombinedCount + ilocalNormCount
+                        iTotalCount = iTotalCount + iLocalCount
                     Case "JSON"
                         If Len(strNXXListB) + Len(strRouteCache) < 1000 Then
                             If Len(strNXXListB) = 0 Then
@@ -623,17 +623,17 @@ Partial Public Class AlmeRia
                             strNXXListB = strRouteCache
                             iCSCombinedCount = iCSCombinedCount + 1
                         End If
-                        iNRCombinedCount = iNRCombinedCount + ilocalNormCount
+                        iTotalCount = iTotalCount + iLocalCount
                     Case Else
-                        ' iNRCombinedCount runs across all NPAs, so gateway rule indexes do not
+                        ' iTotalCount runs across all NPAs, so gateway rule indexes do not
                         ' restart at 0 for each NPA.
-                        For f As Integer = 0 To UBound(arrageTable, 2)
-                            If InStr(arrageTable(2, f), ",") <> 0 Then
-                                strFileCache = strFileCache & OutputBuilder.FormatOutput(iNRCombinedCount, strGWType, arrageTable(0, f), arrageTable(1, f), "[" & arrageTable(2, f) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                        For f As Integer = 0 To UBound(arrLocalTable, 2)
+                            If InStr(arrLocalTable(2, f), ",") <> 0 Then
+                                strFileCache = strFileCache & OutputBuilder.FormatOutput(iTotalCount, strGWType, arrLocalTable(0, f), arrLocalTable(1, f), "[" & arrLocalTable(2, f) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
                             Else
-                                strFileCache = strFileCache & OutputBuilder.FormatOutput(iNRCombinedCount, strGWType, arrageTable(0, f), arrageTable(1, f), arrageTable(2, f), iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                                strFileCache = strFileCache & OutputBuilder.FormatOutput(iTotalCount, strGWType, arrLocalTable(0, f), arrLocalTable(1, f), arrLocalTable(2, f), iExtAccessNum, strCallerID, "Local", strNamePrefix)
                             End If
-                            iNRCombinedCount = iNRCombinedCount + 1
+                            iTotalCount = iTotalCount + 1
                         Next
                 End Select
 
@@ -642,7 +642,7 @@ Partial Public Class AlmeRia
                 aryExchanges.Clear()
                 ' Each NPA adds "(\+1NPA(...))|". The trailing "|" is trimmed after the loop.
                 strRawFileCache = strRawFileCache & "(\+1" & npa & "(" & Left(strRawNPACache, InStrRev(strRawNPACache, "|") - 1) & "))|"
-                iSRCombinedCount = iSRCombinedCount + ilocalNormCount
+                iTotalLocal = iTotalLocal + iLocalCount
             Next
 
             ' Drops the trailing "|" and the ")" just before it, and the "^" … ")" wrapping restores
