@@ -15,7 +15,7 @@ Partial Public Class AlmeRia
         strNXX = If(Request("NXX"), "")
         strGWType = If(Request("GWType"), "")
         strCustomRule = If(Request("CustomRule"), "")
-        iExtAccessNum = If(Request("ExtAccessNum"), "")
+        strExtAccessNum = If(Request("ExtAccessNum"), "")
         strSIPTrunk = YesNo(Request("SIPTrunk"))
         str7Digit = YesNo(Request("SevenDigitRules"))
         strBlockPrem = YesNo(Request("BlockPrem"))
@@ -147,7 +147,7 @@ Partial Public Class AlmeRia
         Command.Parameters.AddWithValue("@StateProv", strStateProv)
         Command.Parameters.AddWithValue("@GWType", strGWType)
         Command.Parameters.AddWithValue("@CustomRule", strCustomRule)
-        Command.Parameters.AddWithValue("@ExtAccessNum", iExtAccessNum)
+        Command.Parameters.AddWithValue("@ExtAccessNum", strExtAccessNum)
         Command.Parameters.AddWithValue("@SIPTrunk", strSIPTrunk = "Yes")
         Command.Parameters.AddWithValue("@SevenDigitRules", b7Digit)
         Command.Parameters.AddWithValue("@BlockPrem", strBlockPrem = "Yes")
@@ -161,11 +161,11 @@ Partial Public Class AlmeRia
         iRuleSetID = CInt(Command.LastInsertedId)
 
         If bNANPA Then
-            MakeNATables(strNPA, strNXX, strGWType, b7Digit, strBlockPrem, iExtAccessNum, strCallerID, strEmail)
+            MakeNATables(strNPA, strNXX, strGWType, b7Digit, strBlockPrem, strExtAccessNum, strCallerID, strEmail)
         ElseIf strMode = "API" Then
-            MakeInternationalTablesAPI(strInputNPA, iExtAccessNum, strCountryCode, strInternationalCode, strNationalRuleBase, strServiceNormRule)
+            MakeInternationalTablesAPI(strInputNPA, strExtAccessNum, strCountryCode, strInternationalCode, strNationalRuleBase, strServiceNormRule)
         Else
-            MakeInternationalTables(strInputNPA, iExtAccessNum, strCountryCode, strInternationalCode, strNationalRuleBase, strServiceNormRule)
+            MakeInternationalTables(strInputNPA, strExtAccessNum, strCountryCode, strInternationalCode, strNationalRuleBase, strServiceNormRule)
         End If
         DBO.Close()
     End Sub

@@ -20,7 +20,7 @@ Partial Class AlmeRia
         Return strName
     End Function
 
-    Protected Sub MakeInternationalTables(ByVal strInputNPA As String, ByVal iExtAccessNum As String, ByVal strCountryCode As String, ByVal strInternationalCode As String, ByVal strNationalRuleBase As String, ByVal strServiceNormRule As String)
+    Protected Sub MakeInternationalTables(ByVal strInputNPA As String, ByVal strExtAccessNum As String, ByVal strCountryCode As String, ByVal strInternationalCode As String, ByVal strNationalRuleBase As String, ByVal strServiceNormRule As String)
         Dim CSName, CSNameDir, strScriptDir, strDLlink As String
         Response.Clear()
         Response.Write(strHTMLHeader)
@@ -99,7 +99,7 @@ Partial Class AlmeRia
         Dim strOutput As String
         Select Case strGWType
             Case "Skype4B"
-                strOutput = BuildLyncPS(CSName, strNamePrefix, strCity, strCountryName, iExtAccessNum, strFileCache, bNANPA)
+                strOutput = BuildLyncPS(CSName, strNamePrefix, strCity, strCountryName, strExtAccessNum, strFileCache, bNANPA)
             Case "MSTeams"
                 strOutput = BuildTeamsPS(CSName, strNamePrefix, strCity, strCountryName, strCountryID, strlocalNormRules, strLocalRoutes, bNANPA)
         End Select
@@ -142,7 +142,7 @@ Partial Class AlmeRia
         strInfo = strInfo & strHTMLFooter
         Me.Response.Write(strInfo)
     End Sub
-    Protected Sub MakeInternationalTablesAPI(ByVal strInputNPA, ByVal iExtAccessNum, ByVal strCountryCode, ByVal strInternationalCode, ByVal strNationalRuleBase, ByVal strServiceNormRule)
+    Protected Sub MakeInternationalTablesAPI(ByVal strInputNPA, ByVal strExtAccessNum, ByVal strCountryCode, ByVal strInternationalCode, ByVal strNationalRuleBase, ByVal strServiceNormRule)
         Me.Response.ContentType = "application/json"
         ' Retreive NPA for Area code by ID
         strSQL = "SELECT AreaCode, Region FROM AreaCodes WHERE ID = @RegionID"

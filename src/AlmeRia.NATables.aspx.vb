@@ -20,7 +20,7 @@ Partial Public Class AlmeRia
     ''' or JSON. strGWType is one of JSON, MSTeams, Skype4B, AudioCodes, Cisco or RawRegEx. b7Digit
     ''' adds 7-digit local rules, and every step writes progress or errors straight to Response.
     ''' </summary>
-    Protected Sub MakeNATables(ByVal strInputNPA As String, ByVal strInputNXX As String, ByVal strGWType As String, ByVal b7Digit As Boolean, ByVal strBlockPrem As String, ByVal iExtAccessNum As String, ByVal strCallerID As String, ByVal strEmail As String)
+    Protected Sub MakeNATables(ByVal strInputNPA As String, ByVal strInputNXX As String, ByVal strGWType As String, ByVal b7Digit As Boolean, ByVal strBlockPrem As String, ByVal strExtAccessNum As String, ByVal strCallerID As String, ByVal strEmail As String)
 
         'create a tablebase to temporarily store ranges
         Dim arrLocalTable(,) As Object = New Object(0, 0) {}
@@ -535,11 +535,11 @@ Partial Public Class AlmeRia
 
                 For j As Integer = 0 To UBound(arrLocalTable, 2)
                     If InStr(arrLocalTable(2, j), ",") <> 0 Then
-                        strRouteCache = strRouteCache & OutputBuilder.FormatOutput(j, strGWType, arrLocalTable(0, j), arrLocalTable(1, j), "[" & arrLocalTable(2, j) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
-                        strRawNPACache = strRawNPACache & OutputBuilder.FormatOutput(j, "Raw", arrLocalTable(0, j), arrLocalTable(1, j), "[" & arrLocalTable(2, j) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                        strRouteCache = strRouteCache & OutputBuilder.FormatOutput(j, strGWType, arrLocalTable(0, j), arrLocalTable(1, j), "[" & arrLocalTable(2, j) & "]", strExtAccessNum, strCallerID, "Local", strNamePrefix)
+                        strRawNPACache = strRawNPACache & OutputBuilder.FormatOutput(j, "Raw", arrLocalTable(0, j), arrLocalTable(1, j), "[" & arrLocalTable(2, j) & "]", strExtAccessNum, strCallerID, "Local", strNamePrefix)
                     Else
-                        strRouteCache = strRouteCache & OutputBuilder.FormatOutput(j, strGWType, arrLocalTable(0, j), arrLocalTable(1, j), arrLocalTable(2, j), iExtAccessNum, strCallerID, "Local", strNamePrefix)
-                        strRawNPACache = strRawNPACache & OutputBuilder.FormatOutput(j, "Raw", arrLocalTable(0, j), arrLocalTable(1, j), arrLocalTable(2, j), iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                        strRouteCache = strRouteCache & OutputBuilder.FormatOutput(j, strGWType, arrLocalTable(0, j), arrLocalTable(1, j), arrLocalTable(2, j), strExtAccessNum, strCallerID, "Local", strNamePrefix)
+                        strRawNPACache = strRawNPACache & OutputBuilder.FormatOutput(j, "Raw", arrLocalTable(0, j), arrLocalTable(1, j), arrLocalTable(2, j), strExtAccessNum, strCallerID, "Local", strNamePrefix)
                     End If
                 Next
 
@@ -552,9 +552,9 @@ Partial Public Class AlmeRia
                 If b7Digit = True Then
                     For j As Integer = 0 To UBound(arrNormTable, 2)
                         If InStr(arrNormTable(2, j), ",") <> 0 Then
-                            strNormLocalFileCache = strNormLocalFileCache & OutputBuilder.FormatOutput(j, strGWType, arrNormTable(0, j), arrNormTable(1, j), "[" & arrNormTable(2, j) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                            strNormLocalFileCache = strNormLocalFileCache & OutputBuilder.FormatOutput(j, strGWType, arrNormTable(0, j), arrNormTable(1, j), "[" & arrNormTable(2, j) & "]", strExtAccessNum, strCallerID, "Local", strNamePrefix)
                         Else
-                            strNormLocalFileCache = strNormLocalFileCache & OutputBuilder.FormatOutput(j, strGWType, arrNormTable(0, j), arrNormTable(1, j), arrNormTable(2, j), iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                            strNormLocalFileCache = strNormLocalFileCache & OutputBuilder.FormatOutput(j, strGWType, arrNormTable(0, j), arrNormTable(1, j), arrNormTable(2, j), strExtAccessNum, strCallerID, "Local", strNamePrefix)
                         End If
                     Next
 
@@ -570,7 +570,7 @@ Partial Public Class AlmeRia
                         strJSONNormRuleCache &= "{""pattern"": ""^" & strNormLocalFileCache & "$"",""translation"": ""+1" & npa & "$1""},"
                         strJSONTransRuleCache &= "{""pattern"": ""^\+1" & npa & strNormLocalFileCache & strOutboundTransRuleSuffix & """,""translation"": ""$1""},"
                     Else
-                        strFileCache &= PSBuilder.BuildCS7DigitRules(npa, strNormLocalFileCache, strNamePrefix, strCity, strStateProv, strSIPTrunk, strGWType, strBlockCallID, strBlockCallIDPattern, strOutboundTransRuleSuffix, strNPANXX, iExtAccessNum, strCopyright)
+                        strFileCache &= PSBuilder.BuildCS7DigitRules(npa, strNormLocalFileCache, strNamePrefix, strCity, strStateProv, strSIPTrunk, strGWType, strBlockCallID, strBlockCallIDPattern, strOutboundTransRuleSuffix, strNPANXX, strExtAccessNum, strCopyright)
                         strlocalNormRules = strFileCache
                     End If
                 End If
@@ -603,7 +603,7 @@ Partial Public Class AlmeRia
                                 strNXXListB = strRouteCache & "|" & strNXXListB
                             End If
                         Else
-                            strFileCache = strFileCache & PSBuilder.BuildPSLocalRoute(strNamePrefix, iCSCombinedCount, strCity, strStateProv, strNXXListB, iExtAccessNum, strNPANXX, strOutboundTransRuleSuffix, strSimpleRules, strSIPTrunk, strBlockCallID, strBlockCallIDRepl, b7Digit, strCopyright)
+                            strFileCache = strFileCache & PSBuilder.BuildPSLocalRoute(strNamePrefix, iCSCombinedCount, strCity, strStateProv, strNXXListB, strExtAccessNum, strNPANXX, strOutboundTransRuleSuffix, strSimpleRules, strSIPTrunk, strBlockCallID, strBlockCallIDRepl, b7Digit, strCopyright)
                             strNXXListB = strRouteCache
                             iCSCombinedCount = iCSCombinedCount + 1
                         End If
@@ -629,9 +629,9 @@ Partial Public Class AlmeRia
                         ' restart at 0 for each NPA.
                         For f As Integer = 0 To UBound(arrLocalTable, 2)
                             If InStr(arrLocalTable(2, f), ",") <> 0 Then
-                                strFileCache = strFileCache & OutputBuilder.FormatOutput(iTotalCount, strGWType, arrLocalTable(0, f), arrLocalTable(1, f), "[" & arrLocalTable(2, f) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                                strFileCache = strFileCache & OutputBuilder.FormatOutput(iTotalCount, strGWType, arrLocalTable(0, f), arrLocalTable(1, f), "[" & arrLocalTable(2, f) & "]", strExtAccessNum, strCallerID, "Local", strNamePrefix)
                             Else
-                                strFileCache = strFileCache & OutputBuilder.FormatOutput(iTotalCount, strGWType, arrLocalTable(0, f), arrLocalTable(1, f), arrLocalTable(2, f), iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                                strFileCache = strFileCache & OutputBuilder.FormatOutput(iTotalCount, strGWType, arrLocalTable(0, f), arrLocalTable(1, f), arrLocalTable(2, f), strExtAccessNum, strCallerID, "Local", strNamePrefix)
                             End If
                             iTotalCount = iTotalCount + 1
                         Next
@@ -695,9 +695,9 @@ Partial Public Class AlmeRia
                     FunctionHelper.SignScript(strFullFolderName, strCombinedFileName)
                     strDownloadLink = "<B><A class='buttonlink' HREF='" & Server.HtmlEncode(strFileName & "/" & strCombinedFileName) & "'>DOWNLOAD " & Server.HtmlEncode(strCombinedFileName) & "</A></B><BR>"
                 Case "Skype4B"
-                    strFileCache = strFileCache & PSBuilder.BuildPSLocalRoute(strNamePrefix, iCSCombinedCount, strCity, strStateProv, strNXXListB, iExtAccessNum, strNPANXX, strOutboundTransRuleSuffix, strSimpleRules, strSIPTrunk, strBlockCallID, strBlockCallIDRepl, b7Digit, strCopyright)
+                    strFileCache = strFileCache & PSBuilder.BuildPSLocalRoute(strNamePrefix, iCSCombinedCount, strCity, strStateProv, strNXXListB, strExtAccessNum, strNPANXX, strOutboundTransRuleSuffix, strSimpleRules, strSIPTrunk, strBlockCallID, strBlockCallIDRepl, b7Digit, strCopyright)
                     strInternationalRoute = "[2-9]\d{5,14}" ' This makes an app expectation I do not like.
-                    strNXXListB = BuildLyncPS(strCombinedFileName, strNamePrefix, strCity, strStateProv, iExtAccessNum, strFileCache, bNANPA)
+                    strNXXListB = BuildLyncPS(strCombinedFileName, strNamePrefix, strCity, strStateProv, strExtAccessNum, strFileCache, bNANPA)
                     CombinedFile.WriteLine(strNXXListB)
                     CombinedFile.Close()
                     FunctionHelper.SignScript(strFullFolderName, strCombinedFileName)

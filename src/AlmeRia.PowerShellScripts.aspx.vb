@@ -81,7 +81,7 @@ Partial Public Class AlmeRia
     ''' voice routes, voice policy and outbound translation rules. strLocalRules holds the North
     ''' American local rules, routes and translations that PSBuilder wrote.
     ''' </summary>
-    Protected Function BuildLyncPS(ByVal strFileName As String, ByVal strNamePrefix As String, ByVal strCity As String, ByVal strStateProv As String, ByVal iExtAccessNum As String, ByVal strLocalRules As String, ByVal bNANPA As Boolean) As String
+    Protected Function BuildLyncPS(ByVal strFileName As String, ByVal strNamePrefix As String, ByVal strCity As String, ByVal strStateProv As String, ByVal strExtAccessNum As String, ByVal strLocalRules As String, ByVal bNANPA As Boolean) As String
         Dim arrNorm As New List(Of String()), arrRoutes As New List(Of String()), arrTrans As New List(Of String())
         BuildCountryRules(strNamePrefix, bNANPA, arrNorm, arrRoutes, arrTrans)
         Dim strDesc As String = " -Description " & PSBuilder.Q(strCity & ", " & strStateProv & strCopyright)
@@ -102,7 +102,7 @@ Partial Public Class AlmeRia
         Next
         sb.Append("New-CsVoicePolicy -Identity $DialPlan -PstnUsages @{Add=" & PSTNUsages(strNamePrefix, arrRoutes, strLocalRules <> "", True) & "}" & strDesc & vbCrLf)
         For Each arrRule As String() In arrTrans
-            sb.Append("New-CsOutboundTranslationRule -Parent $Trunk -Name " & PSBuilder.Q(arrRule(0)) & " -Pattern " & PSBuilder.Q(arrRule(1)) & " -Translation " & PSBuilder.Q(iExtAccessNum & arrRule(2)) & vbCrLf)
+            sb.Append("New-CsOutboundTranslationRule -Parent $Trunk -Name " & PSBuilder.Q(arrRule(0)) & " -Pattern " & PSBuilder.Q(arrRule(1)) & " -Translation " & PSBuilder.Q(strExtAccessNum & arrRule(2)) & vbCrLf)
         Next
         Return sb.ToString()
     End Function

@@ -158,7 +158,7 @@ Partial Public Class AlmeRia
         Dim strNANPATable As String = strNANPADialing
         Select Case strNANPATable
             Case "National"
-                strNationalRuleBase = NANPABuilder.GetNANPACountryAC(strCountryID, strGWType, iExtAccessNum, strCallerID, strNamePrefix, dbo)
+                strNationalRuleBase = NANPABuilder.GetNANPACountryAC(strCountryID, strGWType, strExtAccessNum, strCallerID, strNamePrefix, dbo)
                 strInternationalRoute = "((1(?!(900|976))[2-9]\d\d[2-9]\d{6})|([2-9]\d{5,14}))"
             Case "USCan"
                 If strCountryID = "US" Then

@@ -62,11 +62,7 @@ Partial Class AlmeRia
     Protected str7Digit As String
     Protected strSIPTrunk As String
     Protected strBlockPrem As String
-    ''' <summary>
-    ''' This is declared as a String despite its prefix, so any leading zeros in the entered value
-    ''' are kept.
-    ''' </summary>
-    Protected iExtAccessNum As String
+    Protected strExtAccessNum As String
     Protected strEmail As String
 
     'WorkFile Rules

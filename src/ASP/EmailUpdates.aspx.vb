@@ -43,7 +43,7 @@ Public Class emailupdates_aspx
         connectionString = String.Format(connectionStringTemplate, dbServer, dbDatabase, dbUsername, dbPassword)
     End Sub
 
-    Function CreateRegEx(ByVal strRulesetID As String, ByVal strInputNPA As String, ByVal strInputNXX As String, ByVal strCity As String, ByVal strStateProv As String, ByVal strNamePrefix As String, ByVal strGWType As String, ByVal iExtAccessNum As String, ByVal bSIPTrunk As Boolean, ByVal b7Digit As Boolean, ByVal strBlockCallID As String, ByVal strBlockCallIDCode As String, ByVal strBlockCallIDRepl As String)
+    Function CreateRegEx(ByVal strRulesetID As String, ByVal strInputNPA As String, ByVal strInputNXX As String, ByVal strCity As String, ByVal strStateProv As String, ByVal strNamePrefix As String, ByVal strGWType As String, ByVal strExtAccessNum As String, ByVal bSIPTrunk As Boolean, ByVal b7Digit As Boolean, ByVal strBlockCallID As String, ByVal strBlockCallIDCode As String, ByVal strBlockCallIDRepl As String)
         Dim dbconn As New MySqlConnection(connectionString)
         Dim LastUpdate As Date
         Dim NPALastUpdate As Date
@@ -313,11 +313,11 @@ Public Class emailupdates_aspx
 
             For x = 0 To UBound(arrLocalCache, 2)
                 If InStr(arrLocalCache(2, x), ",") Then
-                    strLocalFileCache = strLocalFileCache & FormatOutput(x, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), "[" & arrLocalCache(2, x) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
-                    strTempRawFileCache = strTempRawFileCache & FormatOutput(x, "Raw", arrLocalCache(0, x), arrLocalCache(1, x), "[" & arrLocalCache(2, x) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                    strLocalFileCache = strLocalFileCache & FormatOutput(x, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), "[" & arrLocalCache(2, x) & "]", strExtAccessNum, strCallerID, "Local", strNamePrefix)
+                    strTempRawFileCache = strTempRawFileCache & FormatOutput(x, "Raw", arrLocalCache(0, x), arrLocalCache(1, x), "[" & arrLocalCache(2, x) & "]", strExtAccessNum, strCallerID, "Local", strNamePrefix)
                 Else
-                    strLocalFileCache = strLocalFileCache & FormatOutput(x, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), arrLocalCache(2, x), iExtAccessNum, strCallerID, "Local", strNamePrefix)
-                    strTempRawFileCache = strTempRawFileCache & FormatOutput(x, "Raw", arrLocalCache(0, x), arrLocalCache(1, x), arrLocalCache(2, x), iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                    strLocalFileCache = strLocalFileCache & FormatOutput(x, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), arrLocalCache(2, x), strExtAccessNum, strCallerID, "Local", strNamePrefix)
+                    strTempRawFileCache = strTempRawFileCache & FormatOutput(x, "Raw", arrLocalCache(0, x), arrLocalCache(1, x), arrLocalCache(2, x), strExtAccessNum, strCallerID, "Local", strNamePrefix)
 
                 End If
             Next
@@ -328,9 +328,9 @@ Public Class emailupdates_aspx
             If b7Digit = True Then
                 For x = 0 To UBound(arrNormCache, 2)
                     If InStr(arrNormCache(2, x), ",") Then
-                        strNormLocalFileCache = strNormLocalFileCache & FormatOutput(x, strGWType, arrNormCache(0, x), arrNormCache(1, x), "[" & arrNormCache(2, x) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                        strNormLocalFileCache = strNormLocalFileCache & FormatOutput(x, strGWType, arrNormCache(0, x), arrNormCache(1, x), "[" & arrNormCache(2, x) & "]", strExtAccessNum, strCallerID, "Local", strNamePrefix)
                     Else
-                        strNormLocalFileCache = strNormLocalFileCache & FormatOutput(x, strGWType, arrNormCache(0, x), arrNormCache(1, x), arrNormCache(2, x), iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                        strNormLocalFileCache = strNormLocalFileCache & FormatOutput(x, strGWType, arrNormCache(0, x), arrNormCache(1, x), arrNormCache(2, x), strExtAccessNum, strCallerID, "Local", strNamePrefix)
                     End If
                 Next
                 strNormLocalFileCache = "(" & Left(strNormLocalFileCache, InStrRev(strNormLocalFileCache, "|") - 1) & ")"
@@ -348,8 +348,8 @@ Public Class emailupdates_aspx
                         strTempFileCache = strLocalFileCache & "|" & strTempFileCache
                     End If
                 Else
-                    strLyncFileCache = strFileCache & BuildPSBasic(strGWType, strNamePrefix, iCSCombinedCount, strCity, strStateProv, strTempFileCache, iExtAccessNum, bSIPTrunk, b7Digit, strBlockCallID, strOutboundTransRuleSuffix)
-                    strFileCache = strFileCache & BuildPSLocalRoute(strGWType, strNamePrefix, iCSCombinedCount, strCity, strStateProv, strTempFileCache, iExtAccessNum, bSIPTrunk, b7Digit, strBlockCallID, strOutboundTransRuleSuffix)
+                    strLyncFileCache = strFileCache & BuildPSBasic(strGWType, strNamePrefix, iCSCombinedCount, strCity, strStateProv, strTempFileCache, strExtAccessNum, bSIPTrunk, b7Digit, strBlockCallID, strOutboundTransRuleSuffix)
+                    strFileCache = strFileCache & BuildPSLocalRoute(strGWType, strNamePrefix, iCSCombinedCount, strCity, strStateProv, strTempFileCache, strExtAccessNum, bSIPTrunk, b7Digit, strBlockCallID, strOutboundTransRuleSuffix)
                     strTempFileCache = strLocalFileCache
                     iCSCombinedCount = iCSCombinedCount + 1
                 End If
@@ -357,10 +357,10 @@ Public Class emailupdates_aspx
             Else
                 For x = 0 To UBound(arrLocalCache, 2)	'Normal write for Cisco Analog.
                     If InStr(arrLocalCache(2, x), ",") Then
-                        strFileCache = strFileCache & FormatOutput(iTotalCount, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), "[" & arrLocalCache(2, x) & "]", iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                        strFileCache = strFileCache & FormatOutput(iTotalCount, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), "[" & arrLocalCache(2, x) & "]", strExtAccessNum, strCallerID, "Local", strNamePrefix)
                         iTotalCount = iTotalCount + 1
                     Else
-                        strFileCache = strFileCache & FormatOutput(iTotalCount, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), arrLocalCache(2, x), iExtAccessNum, strCallerID, "Local", strNamePrefix)
+                        strFileCache = strFileCache & FormatOutput(iTotalCount, strGWType, arrLocalCache(0, x), arrLocalCache(1, x), arrLocalCache(2, x), strExtAccessNum, strCallerID, "Local", strNamePrefix)
                         iTotalCount = iTotalCount + 1
                     End If
                 Next
@@ -372,8 +372,8 @@ Public Class emailupdates_aspx
 
         strRawFileCache = Left(strRawFileCache, InStrRev(strRawFileCache, "|") - 2)
         If strGWType = "Lync" Or strGWType = "Skype4B" Or strGWType = "S4BOnline" Or strGWType = "MSTeams" Then
-            strFileCache = strFileCache & BuildPSLocalRoute(strGWType, strNamePrefix, iCSCombinedCount, strCity, strStateProv, strTempFileCache, iExtAccessNum, bSIPTrunk, b7Digit, strBlockCallID, strOutboundTransRuleSuffix)
-            strLyncFileCache = strLyncFileCache & BuildPSBasic(strGWType, strNamePrefix, iCSCombinedCount, strCity, strStateProv, strTempFileCache, iExtAccessNum, bSIPTrunk, b7Digit, strBlockCallID, strOutboundTransRuleSuffix)
+            strFileCache = strFileCache & BuildPSLocalRoute(strGWType, strNamePrefix, iCSCombinedCount, strCity, strStateProv, strTempFileCache, strExtAccessNum, bSIPTrunk, b7Digit, strBlockCallID, strOutboundTransRuleSuffix)
+            strLyncFileCache = strLyncFileCache & BuildPSBasic(strGWType, strNamePrefix, iCSCombinedCount, strCity, strStateProv, strTempFileCache, strExtAccessNum, bSIPTrunk, b7Digit, strBlockCallID, strOutboundTransRuleSuffix)
             strFileCache = strLyncFileCache
         End If
 
@@ -409,7 +409,7 @@ Public Class emailupdates_aspx
         Return New Object() {strFileCache, strRawFileCache}
     End Function
 
-    Function BuildPSLocalRoute(ByVal strGWType, ByVal strNamePrefix, ByVal iCSCombinedCount, ByVal strCity, ByVal strStateProv, ByRef strTempFileCache, ByVal iExtAccessNum, ByVal bSIPTrunk, ByVal b7Digit, ByVal strBlockCallID, ByVal strOutboundTransRuleSuffix) As String
+    Function BuildPSLocalRoute(ByVal strGWType, ByVal strNamePrefix, ByVal iCSCombinedCount, ByVal strCity, ByVal strStateProv, ByRef strTempFileCache, ByVal strExtAccessNum, ByVal bSIPTrunk, ByVal b7Digit, ByVal strBlockCallID, ByVal strOutboundTransRuleSuffix) As String
         Dim strRoute, strTrans As String
         Select Case strGWType
             Case "MSTeams", "S4BOnline"
@@ -427,7 +427,7 @@ Public Class emailupdates_aspx
         End If
     End Function
 
-    Function BuildPSBasic(ByVal strGWType, ByVal strNamePrefix, ByVal iCSCombinedCount, ByVal strCity, ByVal strStateProv, ByRef strTempFileCache, ByVal iExtAccessNum, ByVal bSIPTrunk, ByVal b7Digit, ByVal strBlockCallID, ByVal strOutboundTransRuleSuffix)
+    Function BuildPSBasic(ByVal strGWType, ByVal strNamePrefix, ByVal iCSCombinedCount, ByVal strCity, ByVal strStateProv, ByRef strTempFileCache, ByVal strExtAccessNum, ByVal bSIPTrunk, ByVal b7Digit, ByVal strBlockCallID, ByVal strOutboundTransRuleSuffix)
         Dim strRoute, strTrans As String
         Select Case strGWType
             Case "MSTeams", "S4BOnline"
@@ -463,7 +463,7 @@ Public Class emailupdates_aspx
         Return tmp
     End Function
 
-    Sub EmailResults(ByVal strRulesetID, ByVal strNPA, ByVal strNXX, ByVal strNamePrefix, ByVal strCity, ByVal strStateProv, ByVal strGWType, ByVal iExtAccessNum, ByVal strFileCache, ByVal strEmail)
+    Sub EmailResults(ByVal strRulesetID, ByVal strNPA, ByVal strNXX, ByVal strNamePrefix, ByVal strCity, ByVal strStateProv, ByVal strGWType, ByVal strExtAccessNum, ByVal strFileCache, ByVal strEmail)
         Dim tmp, strBodyText As Object
         tmp = "Updated Dialing Rules for " & strNPA & "-" & strNXX & " (" & strCity & ", " & strStateProv & ") using " & strGWType & " gateway (Ruleset ID #" & strRulesetID & ")"
         strBodyText = "<i><font size=2>This is an automatically generated email. If you do not wish to receive notifications about this specific dialing ruleset, please email <a href='mailto:support@rulesite.example?Subject=Remove " & strEmail & " for " & strNPA & "-" & strNXX & " (Ruleset ID#" & strRulesetID & ")'>support@rulesite.example</a></i></font>" & "<p>The dialing rules you obtained for " & strNPA & "-" & strNXX & " (" & strCity & ", " & strStateProv & ") using a"

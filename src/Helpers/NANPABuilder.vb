@@ -149,7 +149,7 @@ Public Module NANPABuilder
     ''' NPAs (its AreaCodes rows), folded with the same range builders as the exchanges, followed
     ''' by [2-9]\d{6}. A country without NPAs gets "", so no national number matches.
     ''' </summary>
-    Function GetNANPACountryAC(ByVal strCountryID As String, ByVal strGWType As String, ByVal iExtAccessNum As String, ByVal strCallerID As String, ByVal strNamePrefix As String, ByVal DBConn As MySqlConnection) As String
+    Function GetNANPACountryAC(ByVal strCountryID As String, ByVal strGWType As String, ByVal strExtAccessNum As String, ByVal strCallerID As String, ByVal strNamePrefix As String, ByVal DBConn As MySqlConnection) As String
         Dim dictNPAs As New StringDictionary
         Dim Command As New MySqlCommand("SELECT AreaCode FROM AreaCodes WHERE CountryID = @CountryID", DBConn)
         Command.Parameters.AddWithValue("@CountryID", strCountryID)
@@ -180,7 +180,7 @@ Public Module NANPABuilder
         For j As Integer = 0 To iCount - 1
             Dim strRange As String = arrCache(2, j)
             If InStr(strRange, ",") <> 0 Then strRange = "[" & strRange & "]"
-            strNPAList &= FormatOutput(j, strGWType, arrCache(0, j), arrCache(1, j), strRange, iExtAccessNum, strCallerID, "National", strNamePrefix)
+            strNPAList &= FormatOutput(j, strGWType, arrCache(0, j), arrCache(1, j), strRange, strExtAccessNum, strCallerID, "National", strNamePrefix)
         Next
         If strNPAList = "" Then Return ""
         Return "(" & Left(strNPAList, InStrRev(strNPAList, "|") - 1) & ")[2-9]\d{6}"

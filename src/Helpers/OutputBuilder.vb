@@ -4,7 +4,7 @@ Namespace SkypeOptimizer.Helpers
 ''' </summary>
 Public Module OutputBuilder
 
-    Function FormatOutput(ByVal iRuleNum, ByVal strGWType, ByVal strNPA, ByVal iPrefix, ByVal strRange, ByVal iExtAccessNum, ByVal strCallerID, ByVal strRuleType, ByVal strNamePrefix)
+    Function FormatOutput(ByVal iRuleNum, ByVal strGWType, ByVal strNPA, ByVal iPrefix, ByVal strRange, ByVal strExtAccessNum, ByVal strCallerID, ByVal strRuleType, ByVal strNamePrefix)
         Dim strLeftBracket, y, z, iPos As Object
 
         If strGWType <> "Raw" Then
@@ -34,7 +34,7 @@ Public Module OutputBuilder
 
         Select Case strGWType
             Case "AudioCodes"
-                FormatOutput = "NumberMapIp2Tel " & (iRuleNum + 11) & " = """ & strNamePrefix & "-" & (iRuleNum + 1) & """, ""+1" & strNPA & iPrefix & strRange & strLeftBracket & "#"", ""*"", ""*"", ""*"", ""*"", 255, 255, " & bIsStarNumber & ", 0, 255, """ & iExtAccessNum & """, """", 255, ""Any"";" & vbCrLf
+                FormatOutput = "NumberMapIp2Tel " & (iRuleNum + 11) & " = """ & strNamePrefix & "-" & (iRuleNum + 1) & """, ""+1" & strNPA & iPrefix & strRange & strLeftBracket & "#"", ""*"", ""*"", ""*"", ""*"", 255, 255, " & bIsStarNumber & ", 0, 255, """ & strExtAccessNum & """, """", 255, ""Any"";" & vbCrLf
             Case "Generic"
                 FormatOutput = "+1" & strNPA & iPrefix & strRange & strLeftBracket
             Case "Cisco"
@@ -44,7 +44,7 @@ Public Module OutputBuilder
                 Else
                     strRange = Replace(Replace(Replace(strRange, ",", "\|"), "[", "\("), "]", "\)")
                 End If
-                FormatOutput = "rule " & (iRuleNum + 1) & " /^\+1\(" & strNPA & iPrefix & strRange & Replace(strLeftBracket, "x", ".") & "\)$/ /" & iExtAccessNum & "\1/" & vbCrLf
+                FormatOutput = "rule " & (iRuleNum + 1) & " /^\+1\(" & strNPA & iPrefix & strRange & Replace(strLeftBracket, "x", ".") & "\)$/ /" & strExtAccessNum & "\1/" & vbCrLf
             Case "Lync", "Skype4B", "S4BOnline", "MSTeams", "JSON"
                 'Convert all commas to | for CS Syntax.
                 iPos = InStr(strRange, ",")

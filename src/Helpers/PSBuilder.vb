@@ -33,12 +33,12 @@ Public Class PSBuilder
     ''' gateway is a SIP trunk) the outbound translation that dials the 7 digits again.
     ''' strPattern is the captured 7-digit pattern, e.g. "((55[0-2]|6)\d{4})".
     ''' </summary>
-    Public Shared Function BuildCS7DigitRules(ByVal strNPA As String, ByVal strPattern As String, ByVal strNamePrefix As String, ByVal strCity As String, ByVal strStateProv As String, ByVal strSIPTrunk As String, ByVal strGWType As String, ByVal strBlockCallID As String, ByVal strBlockCallIDPattern As String, ByVal strOutboundTransRuleSuffix As String, ByVal strNPANXX As String, ByVal iExtAccessNum As String, ByVal strCopyright As String) As String
+    Public Shared Function BuildCS7DigitRules(ByVal strNPA As String, ByVal strPattern As String, ByVal strNamePrefix As String, ByVal strCity As String, ByVal strStateProv As String, ByVal strSIPTrunk As String, ByVal strGWType As String, ByVal strBlockCallID As String, ByVal strBlockCallIDPattern As String, ByVal strOutboundTransRuleSuffix As String, ByVal strNPANXX As String, ByVal strExtAccessNum As String, ByVal strCopyright As String) As String
         Dim strName As String = strNamePrefix & "-" & strNPA & "-Local"
         Dim strDesc As String = Q("7-digit local dialing in " & strCity & ", " & strStateProv & " (" & strNPANXX & ")" & strCopyright)
         Dim strNorm As String = " -Description " & strDesc & " -Pattern " & Q("^" & strPattern & "$") & " -Translation " & Q("+1" & strNPA & "$1")
         Dim strBlockNorm As String = " -Description " & strDesc & " -Pattern " & Q("^(?:" & strBlockCallIDPattern & ")" & strPattern & "$") & " -Translation " & Q("+1" & strNPA & "$1;callerid=block")
-        Dim strTrans As String = " -Description " & strDesc & " -Pattern " & Q("^\+1" & strNPA & strPattern & strOutboundTransRuleSuffix) & " -Translation " & Q(iExtAccessNum & "$1")
+        Dim strTrans As String = " -Description " & strDesc & " -Pattern " & Q("^\+1" & strNPA & strPattern & strOutboundTransRuleSuffix) & " -Translation " & Q(strExtAccessNum & "$1")
         Dim strOut As String
         If strGWType = "MSTeams" Then
             strOut = "$NR += New-CsVoiceNormalizationRule -Parent Global -Name " & Q(strName) & strNorm & " -InMemory" & vbCrLf
@@ -57,7 +57,7 @@ Public Class PSBuilder
     ''' caller-ID-blocking twin, and (unless the gateway is a SIP trunk or the 7-digit rules
     ''' translate instead) the outbound translation that dials the 10 digits.
     ''' </summary>
-    Public Shared Function BuildPSLocalRoute(ByVal strNamePrefix As String, ByVal iCSCombinedCount As Integer, ByVal strCity As String, ByVal strStateProv As String, ByVal strNXXList As String, ByVal iExtAccessNum As String, ByVal strNPANXX As String, ByVal strOutboundTransRuleSuffix As String, ByVal strSimpleRules As String, ByVal strSIPTrunk As String, ByVal strBlockCallID As String, ByVal strBlockCallIDRepl As String, ByVal b7Digit As Boolean, ByVal strCopyright As String) As String
+    Public Shared Function BuildPSLocalRoute(ByVal strNamePrefix As String, ByVal iCSCombinedCount As Integer, ByVal strCity As String, ByVal strStateProv As String, ByVal strNXXList As String, ByVal strExtAccessNum As String, ByVal strNPANXX As String, ByVal strOutboundTransRuleSuffix As String, ByVal strSimpleRules As String, ByVal strSIPTrunk As String, ByVal strBlockCallID As String, ByVal strBlockCallIDRepl As String, ByVal b7Digit As Boolean, ByVal strCopyright As String) As String
         Dim strName As String = strNamePrefix & "-Local-" & iCSCombinedCount
         Dim strList As String = LocalList(strNXXList, strSimpleRules)
         Dim strDesc As String = " -Description " & Q("Local calls from " & strCity & ", " & strStateProv & " (" & strNPANXX & ")" & strCopyright)
@@ -65,8 +65,8 @@ Public Class PSBuilder
         Dim strOut As String = "New-CsVoiceRoute -Identity " & Q(strName) & strDesc & " -NumberPattern " & Q("^\+1(" & strList & ")") & strRoute & vbCrLf
         If strBlockCallID = "Yes" Then strOut &= "New-CsVoiceRoute -Identity " & Q(strNamePrefix & "-Local-BlockID-" & iCSCombinedCount) & strDesc & " -NumberPattern " & Q("^\+1((" & strList & ")\d{4});callerid=block") & strRoute & vbCrLf
         If strSIPTrunk <> "Yes" And Not b7Digit Then
-            strOut &= "New-CsOutboundTranslationRule -Parent $Trunk -Name " & Q(strName) & strDesc & " -Pattern " & Q("^\+1((" & strList & ")\d{4})" & strOutboundTransRuleSuffix) & " -Translation " & Q(iExtAccessNum & "$1") & vbCrLf
-            If strBlockCallID = "Yes" Then strOut &= "New-CsOutboundTranslationRule -Parent $Trunk -Name " & Q(strNamePrefix & "-Local-BlockID-" & iCSCombinedCount) & strDesc & " -Pattern " & Q("^\+1((" & strList & ")\d{4});callerid=block$") & " -Translation " & Q(iExtAccessNum & strBlockCallIDRepl & "$1") & vbCrLf
+            strOut &= "New-CsOutboundTranslationRule -Parent $Trunk -Name " & Q(strName) & strDesc & " -Pattern " & Q("^\+1((" & strList & ")\d{4})" & strOutboundTransRuleSuffix) & " -Translation " & Q(strExtAccessNum & "$1") & vbCrLf
+            If strBlockCallID = "Yes" Then strOut &= "New-CsOutboundTranslationRule -Parent $Trunk -Name " & Q(strNamePrefix & "-Local-BlockID-" & iCSCombinedCount) & strDesc & " -Pattern " & Q("^\+1((" & strList & ")\d{4});callerid=block$") & " -Translation " & Q(strExtAccessNum & strBlockCallIDRepl & "$1") & vbCrLf
         End If
         Return strOut
     End Function
