@@ -116,8 +116,7 @@ Public Class emailupdates_aspx
             Command.Parameters.AddWithValue("@City", strCity)
             Command.Parameters.AddWithValue("@StateProv", strStateProv)
             Command.Parameters.AddWithValue("@ID", strRulesetID)
-            Dim q
-            q = Command.ExecuteNonQuery
+            Command.ExecuteNonQuery()
             dbconn1.Close()
         End If
         strCity = Replace(strCity, ":", "-")
@@ -379,11 +378,7 @@ Public Class emailupdates_aspx
 
         If strGWType = "AudioCodes" Then
             ' Remove Redundant Parentheses on AudioCodes Files.
-            Dim patt2, rep2 As String
-            patt2 = "(\d{3})\)\)\|\(\((\d{3})"
-            rep2 = "$1|$2"
-            Dim r2 As New Regex(patt2)
-            strRawFileCache = r2.Replace(strRawFileCache, rep2)
+            strRawFileCache = Regex.Replace(strRawFileCache, "(\d{3})\)\)\|\(\((\d{3})", "$1|$2")
         End If
 
         If bNewLocalNXXFile = True Then
@@ -422,7 +417,7 @@ Public Class emailupdates_aspx
 
         BuildPSLocalRoute = vbCrLf & "Set-" & strRoute & " -Identity '" & strNamePrefix & "-Local-" & iCSCombinedCount & "' -NumberPattern '^\+1(" & strTempFileCache & ")'" & vbCrLf
         If strBlockCallID = "Yes" Then BuildPSLocalRoute = BuildPSLocalRoute & "Set-" & strRoute & " -Identity '" & strNamePrefix & "-Local-BlockID-" & iCSCombinedCount & "' -NumberPattern '^\+1((" & strTempFileCache & ")\d{4});callerid=block'" & vbCrLf
-        If (bSIPTrunk <> TriState.True And b7Digit <> TriState.True) Then
+        If (bSIPTrunk <> True And b7Digit <> True) Then
             BuildPSLocalRoute = BuildPSLocalRoute & "Get-" & strTrans & " | Where {$_.Name -eq '" & strNamePrefix & "-Local-" & iCSCombinedCount & "'} | Set-" & strTrans & " -Pattern '^\+1((" & strTempFileCache & ")\d{4})" & strOutboundTransRuleSuffix & "'" & vbCrLf & vbCrLf
         End If
     End Function
@@ -440,7 +435,7 @@ Public Class emailupdates_aspx
 
         BuildPSBasic = "Set-" & strRoute & " -Identity '" & strNamePrefix & "-Local-" & iCSCombinedCount & "' -NumberPattern '^\+1(" & strTempFileCache & ")'" & vbCrLf
         If strBlockCallID = "Yes" Then BuildPSBasic = BuildPSBasic & "Set-" & strRoute & " -Identity '" & strNamePrefix & "-Local-BlockID-" & iCSCombinedCount & "' -NumberPattern '^\+1((" & strTempFileCache & ")\d{4});callerid=block'" & vbCrLf
-        If (bSIPTrunk <> TriState.True And b7Digit <> TriState.True) Then
+        If (bSIPTrunk <> True And b7Digit <> True) Then
             BuildPSBasic = BuildPSBasic & "Get-" & strTrans & " | Where {$_.Name -eq '" & strNamePrefix & "-Local-" & iCSCombinedCount & "'} | Set-" & strTrans & " -Pattern '^\+1((" & strTempFileCache & ")\d{4})" & strOutboundTransRuleSuffix & "'" & vbCrLf & vbCrLf
         End If
     End Function
@@ -453,19 +448,19 @@ Public Class emailupdates_aspx
             Case "Lync", "Skype4B"
                 strTrans = "CsOutboundTranslationRule"
         End Select
-        Dim tmp As Object
-        tmp = "Set-CsVoiceNormalizationRule -Identity '" & strNamePrefix & "-" & strNPA & "-Local'" & " -Pattern '^" & strFileCache & "$'" & vbCrLf
-        If strBlockCallID = "Yes" Then tmp = tmp & "Set-CsVoiceNormalizationRule -Identity """ & strNamePrefix & "-" & strNPA & "-Local-BlockID""" & " -Pattern '^(?:" & strBlockCallIDPattern & ")" & strFileCache & "$'" & vbCrLf
-        If bSIPTrunk <> TriState.True Then
-            tmp = tmp & "Get-" & strTrans & " | Where {$_.Name -eq '" & strNamePrefix & "-" & strNPA & "-Local'} | Set-" & strTrans & " -Pattern '^\+1" & strNPA & strFileCache & strOutboundTransRuleSuffix & "'" & vbCrLf
+        Dim strScript As Object
+        strScript = "Set-CsVoiceNormalizationRule -Identity '" & strNamePrefix & "-" & strNPA & "-Local'" & " -Pattern '^" & strFileCache & "$'" & vbCrLf
+        If strBlockCallID = "Yes" Then strScript = strScript & "Set-CsVoiceNormalizationRule -Identity """ & strNamePrefix & "-" & strNPA & "-Local-BlockID""" & " -Pattern '^(?:" & strBlockCallIDPattern & ")" & strFileCache & "$'" & vbCrLf
+        If bSIPTrunk <> True Then
+            strScript = strScript & "Get-" & strTrans & " | Where {$_.Name -eq '" & strNamePrefix & "-" & strNPA & "-Local'} | Set-" & strTrans & " -Pattern '^\+1" & strNPA & strFileCache & strOutboundTransRuleSuffix & "'" & vbCrLf
         End If
 
-        Return tmp
+        Return strScript
     End Function
 
     Sub EmailResults(ByVal strRulesetID, ByVal strNPA, ByVal strNXX, ByVal strNamePrefix, ByVal strCity, ByVal strStateProv, ByVal strGWType, ByVal strExtAccessNum, ByVal strFileCache, ByVal strEmail)
-        Dim tmp, strBodyText As Object
-        tmp = "Updated Dialing Rules for " & strNPA & "-" & strNXX & " (" & strCity & ", " & strStateProv & ") using " & strGWType & " gateway (Ruleset ID #" & strRulesetID & ")"
+        Dim strSubject, strBodyText As Object
+        strSubject = "Updated Dialing Rules for " & strNPA & "-" & strNXX & " (" & strCity & ", " & strStateProv & ") using " & strGWType & " gateway (Ruleset ID #" & strRulesetID & ")"
         strBodyText = "<i><font size=2>This is an automatically generated email. If you do not wish to receive notifications about this specific dialing ruleset, please email <a href='mailto:support@rulesite.example?Subject=Remove " & strEmail & " for " & strNPA & "-" & strNXX & " (Ruleset ID#" & strRulesetID & ")'>support@rulesite.example</a></i></font>" & "<p>The dialing rules you obtained for " & strNPA & "-" & strNXX & " (" & strCity & ", " & strStateProv & ") using a"
         If InStr("AEIOU", Left(strGWType, 1)) Then
             strBodyText = strBodyText & "n "
@@ -491,7 +486,7 @@ Public Class emailupdates_aspx
             message.To.Add(New MailboxAddress("", strEmail))
 
             message.Bcc.Add(New MailboxAddress("Alex Morgan", "support@rulesite.example"))
-            message.Subject = tmp
+            message.Subject = strSubject
 
             ' Create the HTML body of the message
             Dim bodyBuilder As New BodyBuilder()
@@ -515,8 +510,7 @@ Public Class emailupdates_aspx
             Command.Parameters.AddWithValue("@RulesetID", strRulesetID)
             Command.Parameters.AddWithValue("@Date", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
             Command.Parameters.AddWithValue("@EmailAddress", strEmail)
-            Dim q
-            q = Command.ExecuteNonQuery
+            Command.ExecuteNonQuery()
         Catch ex As Exception
             Response.Write(Left(ex.ToString(), 150))
             Response.Flush()
@@ -527,8 +521,7 @@ Public Class emailupdates_aspx
             Command.Parameters.AddWithValue("@Date", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
             Command.Parameters.AddWithValue("@EmailAddress", strEmail)
             Command.Parameters.AddWithValue("@Result", Left(ex.ToString(), 500))
-            Dim r
-            r = Command.ExecuteNonQuery
+            Command.ExecuteNonQuery()
 
         End Try
         dbconn.Close()
@@ -589,35 +582,35 @@ Public Class emailupdates_aspx
         '25 is the new number of rulesets... Enough to just call from the Web site.
         strSQL = "SELECT Rulesets.ID, Rulesets.CountryID, Rulesets.Date, Rulesets.GWType, Rulesets.NPA, Rulesets.NXX, Rulesets.City, Rulesets.StateProv, Rulesets.CustomRule, Rulesets.SIPTrunk, Rulesets.SevenDigitRules, Rulesets.ExtAccessNum, Rulesets.BlockCallIDCode, Rulesets.BlockCallIDRepl, Rulesets.Email, CAST(UNCOMPRESS(Rulesets.Ruleset) AS VARCHAR(400000)) AS UserRuleset, CAST(UNCOMPRESS(PrefixList.Ruleset) AS VARCHAR(400000)) AS PrefixRuleset, CAST(UNCOMPRESS(PrefixList.XMLData) AS VARCHAR(400000)) AS XMLData FROM Rulesets Rulesets JOIN NANPA_Prefix PrefixList ON PrefixList.Prefix = CONCAT(Rulesets.NPA,Rulesets.NXX) WHERE (Rulesets.Email <> '' AND Rulesets.Ruleset IS NOT NULL AND SimpleRules = 0 AND (DateDiff(CURDATE(),Rulesets.Date) > 60 AND (DateDiff(CURDATE(),Rulesets.LastUpdate) > 60 OR Rulesets.LastUpdate IS NULL))) AND (Rulesets.Ruleset <> PrefixList.Ruleset OR Rulesets.Ruleset IS NULL OR PrefixList.Ruleset IS NULL OR DateDiff(CURDATE(), PrefixList.LastUpdate) > 60) ORDER BY PrefixList.LastUpdate, Rulesets.LastUpdate ASC LIMIT 25;"
         Command = New MySqlCommand(strSQL, dbconn)
-        Dim Commendo = Command.ExecuteReader
+        Dim RulesetReader = Command.ExecuteReader
 
         Dim y As Object = 1
-        Do While Commendo.Read
+        Do While RulesetReader.Read
             Dim strSimpleRulesID, strCSExtAccessNum, strCSBlockCallID, strCSBlockCallIDCode, strCSBlockCallIDRepl, strFileCache, RulesetID, strDate, strGWType, strNPA, strNXX, strCity, strStateProv, strCountryID, strCustomRule, UserRuleset, PrefixRuleset, XMLData, strEmail As String
-            Dim bSIPTrunk, b7DR As Boolean
+            Dim bSIPTrunk, b7Digit As Boolean
             strSimpleRulesID = ""
             strCSExtAccessNum = ""
             strCSBlockCallIDCode = ""
             strCSBlockCallIDRepl = ""
             strEmail = ""
-            RulesetID = Commendo.Item("ID")
-            strDate = Commendo.Item("Date")
-            strGWType = Commendo.Item("GWType")
-            strNPA = Commendo.Item("NPA")
-            strNXX = Commendo.Item("NXX")
-            strCity = Commendo.Item("City")
-            strStateProv = Commendo.Item("StateProv")
-            strCountryID = Commendo.Item("CountryID")
-            strCustomRule = Commendo.Item("CustomRule")
-            bSIPTrunk = Commendo.Item("SIPTrunk")
-            b7DR = Commendo.Item("SevenDigitRules")
-            strCSExtAccessNum = Commendo.Item("ExtAccessNum")
-            strCSBlockCallIDCode = (Commendo.Item("BlockCallIDCode")).ToString
-            strCSBlockCallIDRepl = (Commendo.Item("BlockCallIDRepl")).ToString
-            strEmail = Commendo.Item("Email")
-            UserRuleset = (Commendo.Item("UserRuleset")).ToString
-            PrefixRuleset = (Commendo.Item("PrefixRuleset")).ToString
-            XMLData = (Commendo.Item("XMLData")).ToString
+            RulesetID = RulesetReader.Item("ID")
+            strDate = RulesetReader.Item("Date")
+            strGWType = RulesetReader.Item("GWType")
+            strNPA = RulesetReader.Item("NPA")
+            strNXX = RulesetReader.Item("NXX")
+            strCity = RulesetReader.Item("City")
+            strStateProv = RulesetReader.Item("StateProv")
+            strCountryID = RulesetReader.Item("CountryID")
+            strCustomRule = RulesetReader.Item("CustomRule")
+            bSIPTrunk = RulesetReader.Item("SIPTrunk")
+            b7Digit = RulesetReader.Item("SevenDigitRules")
+            strCSExtAccessNum = RulesetReader.Item("ExtAccessNum")
+            strCSBlockCallIDCode = (RulesetReader.Item("BlockCallIDCode")).ToString
+            strCSBlockCallIDRepl = (RulesetReader.Item("BlockCallIDRepl")).ToString
+            strEmail = RulesetReader.Item("Email")
+            UserRuleset = (RulesetReader.Item("UserRuleset")).ToString
+            PrefixRuleset = (RulesetReader.Item("PrefixRuleset")).ToString
+            XMLData = (RulesetReader.Item("XMLData")).ToString
 
             Dim CSBlockCallID As String
             If strCSBlockCallIDCode <> "" Then
@@ -636,7 +629,7 @@ Public Class emailupdates_aspx
 
             Response.Write("Checking Ruleset #" & RulesetID & " (" & strNPA & "-" & strNXX & ")...")
             Response.Flush()
-            result = CreateRegEx(RulesetID, strNPA, strNXX, strCity, strStateProv, strCustomRule, strGWType, strCSExtAccessNum, bSIPTrunk, b7DR, CSBlockCallID, strCSBlockCallIDCode, strCSBlockCallIDRepl)
+            result = CreateRegEx(RulesetID, strNPA, strNXX, strCity, strStateProv, strCustomRule, strGWType, strCSExtAccessNum, bSIPTrunk, b7Digit, CSBlockCallID, strCSBlockCallIDCode, strCSBlockCallIDRepl)
             If result(0) <> "ERROR-INVALID" Then
                 Dim ruleset As String = result(0)
                 Dim rawruleset As String = "^" & result(1) & ")"
@@ -652,7 +645,7 @@ Public Class emailupdates_aspx
                     Command.Parameters.AddWithValue("@Ruleset", rawruleset)
                     Command.Parameters.AddWithValue("@LastUpdate", Date.Now.ToString("yyyy-MM-dd"))
                     Command.Parameters.AddWithValue("@ID", RulesetID)
-                    Dim rowsUpdated = Command.ExecuteNonQuery
+                    Command.ExecuteNonQuery()
                     EmailResults(RulesetID, strNPA, strNXX, strCustomRule, strCity, strStateProv, strGWType, strCSExtAccessNum, ruleset, strEmail)
                 Else
                     Response.Write("No change.<BR>")
@@ -664,7 +657,7 @@ Public Class emailupdates_aspx
                     Command.Parameters.AddWithValue("@RulesetID", RulesetID)
                     Command.Parameters.AddWithValue("@Date", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
                     Command.Parameters.AddWithValue("@EmailAddress", strEmail)
-                    Dim rowsInserted = Command.ExecuteNonQuery
+                    Command.ExecuteNonQuery()
                     dbconn3.Close()
                 End If
                 dbconn2.Close()

@@ -54,7 +54,7 @@ Partial Class updatecache_aspx
         End If
         SQL = "CALL CacheBuilder"
         Command = New MySqlCommand(SQL, Connection)
-        Dim n As Object = Command.ExecuteNonQuery()
+        Command.ExecuteNonQuery()
         Connection.Close()
 
         writer.Write(vbCrLf & vbCrLf & "</body>" & vbCrLf & "</html>")
