@@ -74,7 +74,7 @@ Partial Class AlmeRia
 
                 CSNameDir = "../rulesets/" & CSNameDir
                 'Assign filenames using partial prefix that was generated before
-                If bNANPA = -1 Then   'If this is NANPA, then make scripts esier to read by using names that contain both City+StateProv, CustomRule+Statprov, or Custom Rule+City, in that order of preference.  If this is not NANPA, then use different script naming to avoid very long script names (even though this could cause name confusion for the user when each script is different for different locations in the same country.
+                If bNANPA = True Then   'If this is NANPA, then make scripts esier to read by using names that contain both City+StateProv, CustomRule+Statprov, or Custom Rule+City, in that order of preference.  If this is not NANPA, then use different script naming to avoid very long script names (even though this could cause name confusion for the user when each script is different for different locations in the same country.
                     If strCountryID = "US" Or strCountryID = "CA" Then
                         strRuleBase = strStateProv & "-" & Replace(strCity, " ", "")
                     Else

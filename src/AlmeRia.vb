@@ -74,7 +74,7 @@ Partial Public Class AlmeRia
             strAPIRegex = strAPIRegex & """local"": [{""pattern"": ""^\+" & strCountryCode & strNatCode & strNumberType & strInputNPA & "(" & strLocalRuleBase & ")""}],"
         End If
 
-        If bNANPA = TriState.True Then
+        If bNANPA = True Then
             strAPIRegex = strAPIRegex & strJSONRouteCache
         End If
         If strMobileRuleBase <> "" Then
@@ -85,22 +85,22 @@ Partial Public Class AlmeRia
         End If
         If strTollFreeRuleBase <> "" Then strAPIRegex = strAPIRegex & """tollfree"": {""pattern"": ""^\+" & strCountryCode & strTollFreeRuleBase & "$""},"
         If strPremiumRuleBase <> "" Then strAPIRegex = strAPIRegex & """premium"": {""pattern"": ""^\+" & strCountryCode & strPremiumRuleBase & "$""},"
-        If bNANPA = TriState.True Then SetNANPADialing()
+        If bNANPA = True Then SetNANPADialing()
         strAPIRegex = strAPIRegex & """national"": {""pattern"": ""^\+" & strCountryCode & strNatCode & strNationalRuleBase & "$""},"
         strAPIRegex = strAPIRegex & """international"": {""pattern"": ""^\+" & strInternationalRoute & """}"
 
         ' International is the last route entry with no leading comma. Service and 310numbers,
         ' which may be missing, each start with one, so this order must be kept.
         If strServiceNormRule <> "" Then strAPIRegex = strAPIRegex & ",""service"": {""pattern"": ""^\+?" & strServiceNormRule & "$""}"
-        If InStr(cCanadaProv, strStateProv) <> 0 And bNANPA = TriState.True Then strAPIRegex = strAPIRegex & ",""310numbers"": {""pattern"": ""^\+310\d{4}$""}"
+        If InStr(cCanadaProv, strStateProv) <> 0 And bNANPA = True Then strAPIRegex = strAPIRegex & ",""310numbers"": {""pattern"": ""^\+310\d{4}$""}"
         strAPIRegex = strAPIRegex & "},""outboundtranslation"": {"
 
-        If bNANPA = TriState.True Then strAPIRegex = strAPIRegex & strJSONTransRuleCache & "],"
+        If bNANPA = True Then strAPIRegex = strAPIRegex & strJSONTransRuleCache & "],"
 
         ' This runs after the routes are written, so the table-specific national rule base above
         ' only affects routing. Outbound national translation always dials 1 plus ten digits, e.g.
         ' +12125551234 becomes 12125551234 when there are no carrier codes.
-        If bNANPA = TriState.True Then
+        If bNANPA = True Then
             strNationalCode = "1"
             strNationalRuleBase = "[2-9]\d\d[2-9]\d{6}"
         End If
@@ -139,7 +139,7 @@ Partial Public Class AlmeRia
         ' example, with access code 00, +33123456789 becomes 0033123456789 when the rule base
         ' captures the digits.
         strAPIRegex = strAPIRegex & """international"": {""pattern"": ""^\+" & strInternationalNormRuleBase & strOutboundTransRuleSuffix & """,""translation"": """ & strPreIntCarrierCode & strInternationalCode & strPostIntCarrierCode & "$1$2"""
-        If InStr(cCanadaProv, strStateProv) <> 0 And bNANPA = TriState.True Then strAPIRegex = strAPIRegex & ",""310numbers"": {""pattern"": ""^\+(310\d{4})$"",""translation"": ""$1""}"
+        If InStr(cCanadaProv, strStateProv) <> 0 And bNANPA = True Then strAPIRegex = strAPIRegex & ",""310numbers"": {""pattern"": ""^\+(310\d{4})$"",""translation"": ""$1""}"
         strAPIRegex = strAPIRegex & "}}}}"
 
         If strUserID = "abc1234567890xyz" Then strAPIRegex = Regex.Replace(strAPIRegex, "\d", "9")
@@ -155,8 +155,7 @@ Partial Public Class AlmeRia
     ''' NANPADialing choice: its own NPAs, the US and Canada, all of North America, or blocked.
     ''' </summary>
     Private Sub SetNANPADialing()
-        Dim strNANPATable As String = strNANPADialing
-        Select Case strNANPATable
+        Select Case strNANPADialing
             Case "National"
                 strNationalRuleBase = NANPABuilder.GetNANPACountryAC(strCountryID, strGWType, strExtAccessNum, strCallerID, strNamePrefix, dbo)
                 strInternationalRoute = "((1(?!(900|976))[2-9]\d\d[2-9]\d{6})|([2-9]\d{5,14}))"

@@ -8,8 +8,7 @@ Partial Class download_aspx
 
     Protected Overrides Sub Render(ByVal writer As HtmlTextWriter)
         Response.Buffer = True
-        Dim fileName As Object = Request.QueryString("file")
-        DownloadFile(fileName)
+        DownloadFile(Request.QueryString("file"))
     End Sub
 
     Private Sub DownloadFile(ByVal fname)

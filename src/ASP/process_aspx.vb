@@ -18,10 +18,9 @@ Namespace ASP
         End Sub
 
         Private Sub RenderPage(writer As HtmlTextWriter, container As Control)
-            Dim PageUrl As Uri = Request.Url
             Response.Cache.SetCacheability(HttpCacheability.NoCache)
             Response.Cache.SetNoStore()
-            Dim Segment As String = PageUrl.Segments(1)
+            Dim Segment As String = Request.Url.Segments(1)
             If Segment = "api/" OrElse Segment = "queryapi/" Then
                 CommonConfig("API")
             ElseIf Segment = "rnlapi/" Then
